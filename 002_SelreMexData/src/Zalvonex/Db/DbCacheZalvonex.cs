@@ -1,0 +1,11 @@
+namespace SelreMex.Data.Zalvonex.Db
+{
+    /// <summary>
+    /// Adds nothing to DbCache; it is a separate type for the Zalvonex cache.
+    /// </summary>
+    public class DbCacheZalvonex : DbCache
+    {
+        public DbCacheZalvonex()
+        { }
+    }
+}

@@ -1,0 +1,13 @@
+// Part of the Zalvonex stand-in server (see Server.cs).
+using System.Net;
+
+namespace ZalvonexServer
+{
+    public class Tills
+    {
+        public Reply Handle(HttpListenerRequest request)
+        {
+            return new Reply(404, "text/plain", "not yet");
+        }
+    }
+}

@@ -39,7 +39,7 @@ Public Class AesShaEncrypter
     Public Function DecryptToBin(ByVal encryptedBin As Byte()) As Byte()
         Dim plainBin As Byte() = Nothing
         Try
-            Using memoryStream As New IO.MemoryStream(encryptedBin)
+            Using memoryStream As New System.IO.MemoryStream(encryptedBin)
                 Dim rijndaelManaged As RijndaelManaged = GetAlgorithm()
                 Using cryptoStream As New CryptoStream(memoryStream, rijndaelManaged.CreateDecryptor(), CryptoStreamMode.Read)
                     Dim tmpBin(memoryStream.Length - 1) As Byte
@@ -83,7 +83,7 @@ Public Class AesShaEncrypter
         Dim encryptedBin As Byte() = Nothing
 
         Try
-            Using memoryStream As New IO.MemoryStream()
+            Using memoryStream As New System.IO.MemoryStream()
                 Dim rijndaelManaged As RijndaelManaged = GetAlgorithm()
                 Using cryptoStream As New CryptoStream(memoryStream, rijndaelManaged.CreateEncryptor(), CryptoStreamMode.Write)
                     cryptoStream.Write(plainBin, 0, plainBin.Length)

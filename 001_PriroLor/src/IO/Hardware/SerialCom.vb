@@ -60,7 +60,7 @@ Namespace IO.Hardware
             End Set
         End Property
 
-        Public ReadOnly Property Logger As FileSystem.Logger.Logger
+        Public ReadOnly Property Logger As FileSystem.Logger.Logger Implements ILogger.Logger
             Get
                 Return _logger
             End Get

@@ -77,11 +77,11 @@ Public Module BaseTypesExtensions
 
 
 	<System.Runtime.CompilerServices.Extension>
-	Public Function ReadToBytesArray(ByVal stream As IO.Stream) As Byte()
+	Public Function ReadToBytesArray(ByVal stream As System.IO.Stream) As Byte()
 		' 2^14 Or 1 = 16384 Or 1 = 16385 bytes per read.
 		Const bufferSize As Integer = (2 ^ 14) Or 1
 		Dim r As Byte() = New Byte(bufferSize - 1) {}
-		Using memStream As New IO.MemoryStream()
+		Using memStream As New System.IO.MemoryStream()
 			' Reads from the current position until Read returns 0. The stream is left open.
 			Dim x As Integer = stream.Read(r, 0, r.Length)
 
@@ -94,9 +94,9 @@ Public Module BaseTypesExtensions
 	End Function
 
 	<System.Runtime.CompilerServices.Extension>
-	Public Function ReadToString(ByVal stream As IO.Stream) As String
+	Public Function ReadToString(ByVal stream As System.IO.Stream) As String
 		' Disposing the reader also closes the passed stream.
-		Using reader As New IO.StreamReader(stream)
+		Using reader As New System.IO.StreamReader(stream)
 			Return reader.ReadToEnd
 		End Using
 	End Function

@@ -89,7 +89,7 @@ Public Class JObj
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function Clone() As JObj
-		Return DeepCopyBySerialization(Of JObj)(Me)
+		Return Me.DeepCopyBySerialization(Of JObj)()
 	End Function
 
 	''' <summary>

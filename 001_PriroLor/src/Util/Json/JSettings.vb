@@ -117,7 +117,7 @@ Public Class JSettings
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function Clone() As JSettings
-		Return DeepCopyBySerialization(Of JSettings)(Me)
+		Return Me.DeepCopyBySerialization(Of JSettings)()
 	End Function
 
 End Class

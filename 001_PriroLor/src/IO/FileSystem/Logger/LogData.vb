@@ -15,7 +15,7 @@ Namespace IO.FileSystem.Logger
     ''' COM clients create this class through these GUIDs. With OptIn, only members marked
     ''' JsonProperty go into the JSON, so the Visu properties are never written or read back.
     ''' </summary>
-    <ComClass(LogData.ClassId, LogData.InterfaceId, LogData.EventsId)>
+    <ClassInterface(ClassInterfaceType.None), Guid(LogData.ClassId)>
     <JsonObject(MemberSerialization.OptIn)>
     Public Class LogData
         Implements _LogData
@@ -185,7 +185,7 @@ Namespace IO.FileSystem.Logger
         ''' <summary>
         ''' Early-bound COM clients depend on the order and signatures of these members.
         ''' </summary>
-        <ComVisible(True)>
+        <ComVisible(True), Guid(LogData.InterfaceId)>
         Public Interface _LogData
 
             Property Level As LogLevels

@@ -15,7 +15,7 @@ Namespace IO.FileSystem.Logger
     ''' Without OptIn, every public property is serialized, so InnerEx is written recursively down
     ''' the whole chain.
     ''' </summary>
-    <ComClass(LogExceptionData.ClassId, LogExceptionData.InterfaceId, LogExceptionData.EventsId)>
+    <ClassInterface(ClassInterfaceType.None), Guid(LogExceptionData.ClassId)>
     <JsonObject()>
     Public Class LogExceptionData
         Implements _LogExceptionData
@@ -46,7 +46,7 @@ Namespace IO.FileSystem.Logger
             [InnerEx] = Nothing
         End Sub
 
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements _LogExceptionData.ToString
             ' Falls back to the literal text "[Source]" when Source is Nothing or empty.
             If Not [Source] Is Nothing AndAlso Not [Source] = "" Then
                 Return [Source]
@@ -128,7 +128,7 @@ Namespace IO.FileSystem.Logger
 
 #End Region
 
-        <ComVisible(True)>
+        <ComVisible(True), Guid(LogExceptionData.InterfaceId)>
         Public Interface _LogExceptionData
 
             Property [Source] As String

@@ -23,6 +23,10 @@ Public NotInheritable Class Logger
         [Error] = 2
         Information = 3
         Debug = 4
+        ' Aliases: kept with the level whose number they share.
+        Fatal = Critical
+        Exception = [Error]
+        Warning = Information
     End Enum
 
     ''' <summary>

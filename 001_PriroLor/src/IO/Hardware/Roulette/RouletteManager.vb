@@ -103,7 +103,7 @@ Namespace IO.Hardware.Roulette
         End Sub
 
         ' FUNCTION
-        Public Function Connetti() As Boolean
+        Public Overloads Function Connetti() As Boolean
             Return Connetti(ComPort, DeviceAddress, PollingMilliseconds, PortTimeout)
         End Function
 

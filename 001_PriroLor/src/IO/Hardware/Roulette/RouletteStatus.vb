@@ -110,7 +110,7 @@ Namespace IO.Hardware.Roulette
     Public Function Clone() As RouletteStatus
         ' The copy goes through serialization, so it holds what the JSON attributes include; the
         ' JsonIgnore properties are recomputed on it.
-        Return DeepCopyBySerialization(Of RouletteStatus)(Me)
+        Return Me.DeepCopyBySerialization(Of RouletteStatus)()
     End Function
 
     Public Property ComPort As String

@@ -170,4 +170,29 @@ Namespace Util.Json.Net
 
     End Class
 
+    ''' <summary>
+    ''' Writes a byte array as a JSON array of numbers, and reads such an array back.
+    ''' </summary>
+    Public Class ByteArrayConverter
+        Inherits JsonConverter
+
+        Public Overrides Function CanConvert(objectType As System.Type) As Boolean
+            Return objectType Is GetType(Byte())
+        End Function
+
+        Public Overrides Sub WriteJson(writer As JsonWriter, value As Object, serializer As JsonSerializer)
+            writer.WriteStartArray()
+            For Each b As Byte In CType(value, Byte())
+                writer.WriteValue(b)
+            Next
+            writer.WriteEndArray()
+        End Sub
+
+        Public Overrides Function ReadJson(reader As JsonReader, objectType As System.Type, existingValue As Object, serializer As JsonSerializer) As Object
+            If reader.TokenType = JsonToken.Null Then Return Nothing
+            Return Linq.JArray.Load(reader).Select(Function(t) CByte(t)).ToArray()
+        End Function
+
+    End Class
+
 End Namespace

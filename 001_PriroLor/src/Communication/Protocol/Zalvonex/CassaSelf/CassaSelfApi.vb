@@ -26,7 +26,7 @@ Public Class CassaSelfApi
 
     Private _logger As Logger = Nothing
 
-    Public ReadOnly Property Logger As Logger
+    Public ReadOnly Property Logger As Logger Implements ILogger.Logger
         Get
             Return _logger
         End Get

@@ -30,7 +30,7 @@ Namespace Communication.Protocol.Zalvonex.CassaSelf
                 Return httpClient.Logger
             End Get
         End Property
-        Public Sub SetLogger(logger As IO.FileSystem.Logger.Logger)
+        Public Sub SetLogger(logger As IO.FileSystem.Logger.Logger) Implements IO.FileSystem.Logger.ILogger.SetLogger
             httpClient.SetLogger(logger)
         End Sub
 

@@ -19,7 +19,6 @@ Namespace Communication.Protocol.Zalvonex.WalletWebApi
 ''' </summary>
 <ClassInterface(ClassInterfaceType.None)>
 <Guid("c86d9147-ef30-417b-8b55-c2280c1496c8")>
-<ComClass(WalletWebApi.ClassId, WalletWebApi.InterfaceId, WalletWebApi.EventsId)>
 Public Class WalletWebApi
     Implements _WalletWebApi
     Implements ILogger

@@ -16,17 +16,19 @@ Public NotInheritable Class Logger
     Public Const EventsId As String = "a71ec5f6-19dd-4c5c-b967-31d446ea4ff6"
 
     ''' <summary>
-    ''' Lista dei livelli di log
+    ''' Lista dei livelli di log.
+    ''' Fatal, Exception and Warning share the number of the level after them, so they are kept
+    ''' and stored as that level; each is declared first so that Enum.GetName keeps the name of
+    ''' the level it shares.
     ''' </summary>
     Public Enum LogLevels As Byte
+        Fatal = 1
         Critical = 1
+        Exception = 2
         [Error] = 2
+        Warning = 3
         Information = 3
         Debug = 4
-        ' Aliases: kept with the level whose number they share.
-        Fatal = Critical
-        Exception = [Error]
-        Warning = Information
     End Enum
 
     ''' <summary>

@@ -8,6 +8,7 @@ namespace SelreMex.Data
     /// <summary>
     /// In-memory cache of events kept in a sorted set ordered by the events' own CompareTo.
     /// </summary>
+    [Serializable()]
     public class DbCache : IDbCache
     {
         protected readonly ISet<IAvvenimento> avvenimenti;

@@ -1,4 +1,3 @@
-Imports PriroLor.Communication.Net.Http.Api
 Imports PriroLor.Communication.Protocol.Zalvonex.WalletWebApi
 Imports PriroLor.Util.Json
 Imports Status = PriroLor.Communication.Net.Http.Api.ApiResponse.ApiStatus

@@ -22,7 +22,7 @@ Public Module BaseTypesExtensions
 				Return JsonConvert.DeserializeObject(Of T)(JsonConvert.SerializeObject(o, New JsonSerializerSettings() With {
 																						.ReferenceLoopHandling = ReferenceLoopHandling.Serialize,
 																						.PreserveReferencesHandling = PreserveReferencesHandling.All,
-																						.TypeNameHandling = TypeNameHandling.Auto}))
+																						.TypeNameHandling = TypeNameHandling.Auto}), New JsonSerializerSettings() With {.TypeNameHandling = TypeNameHandling.Auto})
 			End If
 		Catch ex As Exception
 
@@ -39,7 +39,7 @@ Public Module BaseTypesExtensions
 				Return JsonConvert.DeserializeObject(Of T)(JsonConvert.SerializeObject(o, New JsonSerializerSettings() With {
 																						.ReferenceLoopHandling = ReferenceLoopHandling.Serialize,
 																						.PreserveReferencesHandling = PreserveReferencesHandling.All,
-																						.TypeNameHandling = TypeNameHandling.Auto}))
+																						.TypeNameHandling = TypeNameHandling.Auto}), New JsonSerializerSettings() With {.TypeNameHandling = TypeNameHandling.Auto})
 			End If
 		Catch ex As Exception
 

@@ -405,11 +405,12 @@ Public NotInheritable Class Logger
                                     ' run.
                                     If logContent IsNot Nothing Then
                                         ' UpdateEntry replaces an already archived day rather than
-                                        ' failing on a duplicate name.
+                                        ' failing on a duplicate name. Written as ASCII, the way
+                                        ' the readers decode it: the default encoding adds a BOM.
                                         If Not zip.ContainsEntry(logName) Then
-                                            zip.AddEntry(logName, logContent)
+                                            zip.AddEntry(logName, logContent, Text.Encoding.ASCII)
                                         Else
-                                            zip.UpdateEntry(logName, logContent)
+                                            zip.UpdateEntry(logName, logContent, Text.Encoding.ASCII)
                                         End If
                                         If deleteAdded Then .DeleteFile(oldFilePath)
                                     End If

@@ -4,25 +4,14 @@ Imports PriroLor.IO.FileSystem.Logger
 Imports LogLevels = PriroLor.IO.FileSystem.Logger.Logger.LogLevels
 
 Public Class CoreLoggerTests
-    Implements IDisposable
-
-    Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "core-log-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Gate.Open()
-        Directory.CreateDirectory(root)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(root, True)
-    End Sub
+    Inherits TempFolder
 
     Private Shared Function DayName(daysAgo As Integer) As String
         Return Date.Today.AddDays(-daysAgo).ToString("yyyy-MM-dd") & "-app.log"
     End Function
 
     Private Function DayFile(daysAgo As Integer) As String
-        Return Path.Combine(root, DayName(daysAgo))
+        Return Path.Combine(Folder, DayName(daysAgo))
     End Function
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean))
@@ -34,7 +23,7 @@ Public Class CoreLoggerTests
         Dim lg As New Logger("app", key)
         Try
             lg.WriteToFileFrequencyMs = 600000
-            lg.Directory = root
+            lg.Directory = Folder
             lg.Log(LogLevels.Error, "Cassa", message)
             WaitFor(Function() lg.SessionLogs.Any(Function(d) d.Message = message))
         Finally
@@ -50,7 +39,7 @@ Public Class CoreLoggerTests
         Try
             AddHandler lg.LogAdded, Sub(d) added.Enqueue(d)
             AddHandler lg.LogsSaved, Sub(f, c) saved.Enqueue(Tuple.Create(f, c))
-            lg.Directory = root
+            lg.Directory = Folder
             lg.Log(LogLevels.Fatal, "Cassa@Chiusura", "fatale")
             lg.Log(LogLevels.Exception, "Cassa", "eccezione", New InvalidOperationException("esterna", New ArgumentException("interna")))
             lg.Log(LogLevels.Warning, "Cassa", "avviso")
@@ -114,11 +103,11 @@ Public Class CoreLoggerTests
         LogOnce(key, "vecchio")
         File.Move(DayFile(0), DayFile(3))
         File.Copy(DayFile(3), DayFile(40))
-        Dim zip = Path.Combine(root, "app-logs.zip")
+        Dim zip = Path.Combine(Folder, "app-logs.zip")
         Dim lg As New Logger("app", key)
         Try
             If deleteDays >= 0 Then lg.DeleteFrequencyDay = deleteDays
-            lg.Directory = root
+            lg.Directory = Folder
             Assert.False(File.Exists(DayFile(3)) OrElse File.Exists(DayFile(40)))
             Dim archived = Logger.LoadLogsListFromFiles({zip}, key)
             Dim expected = If(deleteDays >= 0, {DayName(3)}, {DayName(40), DayName(3)})
@@ -134,7 +123,7 @@ Public Class CoreLoggerTests
         Dim later As New Logger("app", key)
         Try
             later.DeleteFrequencyDay = 2
-            later.Directory = root
+            later.Directory = Folder
             Assert.Empty(Logger.LoadLogsListFromFiles({zip}, key))
             Assert.Equal({"oggi"}, later.AllLogs.Select(Function(d) d.Message).ToArray())
         Finally
@@ -146,14 +135,14 @@ Public Class CoreLoggerTests
     Public Sub ShipLogZipExportsEveryDayAndLeavesTheFolderAsItIs()
         LogOnce(Nothing, "ieri")
         File.Move(DayFile(0), DayFile(1))
-        Dim target = Path.Combine(root, "out")
-        Dim zip = Path.Combine(root, "app-logs.zip")
+        Dim target = Path.Combine(Folder, "out")
+        Dim zip = Path.Combine(Folder, "app-logs.zip")
         Dim lg As New Logger("app")
         Try
             Assert.False(lg.ShipLogZip(target))
             Directory.CreateDirectory(target)
             Assert.False(lg.ShipLogZip(target))
-            lg.Directory = root
+            lg.Directory = Folder
             lg.Log(LogLevels.Error, "Cassa", "oggi")
             WaitFor(Function() lg.SessionLogsCount = 1)
             Assert.True(lg.ShipLogZip(target))
@@ -162,7 +151,7 @@ Public Class CoreLoggerTests
             Assert.Equal({"ieri", "oggi"}, shipped.OrderBy(Function(p) p.Key).Select(Function(p) p.Value.Single().Message))
             Assert.Equal({DayName(1)}, Logger.LoadLogsListFromFiles({zip}).Keys)
             Assert.True(File.Exists(DayFile(0)))
-            Assert.False(File.Exists(Path.Combine(root, "app-logs-temp.zip")))
+            Assert.False(File.Exists(Path.Combine(Folder, "app-logs-temp.zip")))
         Finally
             lg.Finish()
         End Try

@@ -2,23 +2,8 @@ Imports System.IO
 Imports PriroLor.Util.Json
 Imports S = PriroLor.Util.Json.JObj.JsonDeserializeStrategy
 
-''' <summary> A fresh temp folder per test, removed afterwards. </summary>
-Public MustInherit Class UtilTempFolder
-    Implements IDisposable
-    Protected ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "util-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Gate.Open()
-        Directory.CreateDirectory(Folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Folder, True)
-    End Sub
-End Class
-
 Public Class UtilJObjTests
-    Inherits UtilTempFolder
+    Inherits TempFolder
 
     Private Shared Function Sample() As JObj
         Dim j As New JObj("root")
@@ -165,7 +150,7 @@ Public Class UtilJObjTests
 End Class
 
 Public Class UtilJSettingsTests
-    Inherits UtilTempFolder
+    Inherits TempFolder
 
     <Theory>
     <InlineData(Nothing, True)>

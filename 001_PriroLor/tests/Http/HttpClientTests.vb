@@ -54,13 +54,37 @@ Public Class HttpClientTests
         Assert.Contains(text, response.ContentString)
     End Sub
 
-    <Fact>
-    Public Sub WithNoServerTheRequestGivesNothing()
+    Private Shared Function FreeAddress() As String
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Assert.Null(client.Request(client.CreateHttpRequest("http://127.0.0.1:" & port & "/")))
+        Return "http://127.0.0.1:" & port & "/"
+    End Function
+
+    <Fact>
+    Public Sub WithNoServerTheRequestGivesNothing()
+        Assert.Null(client.Request(client.CreateHttpRequest(FreeAddress())))
+    End Sub
+
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub AReplysCookieIsKeptOnlyWhenTheCallerAsks(handleCookies As Boolean)
+        Dim address = FreeAddress()
+        Using listener As New HttpListener()
+            listener.Prefixes.Add(address)
+            listener.Start()
+            Dim reply = Threading.Tasks.Task.Run(Sub()
+                                                     Dim context = listener.GetContext()
+                                                     context.Response.AppendHeader("Set-Cookie", "sessione=xyz; path=/")
+                                                     context.Response.Close()
+                                                 End Sub)
+            Dim response = client.Request(client.CreateHttpRequest(address), handleCookies)
+            Assert.True(reply.Wait(5000))
+            Assert.Equal("xyz", response.GetCookies()("sessione").Value)
+            Assert.Equal(If(handleCookies, "xyz", Nothing), client.GetCookie(address, "sessione"))
+        End Using
     End Sub
 
     <Fact>

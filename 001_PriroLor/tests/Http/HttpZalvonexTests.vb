@@ -3,6 +3,7 @@ Imports PriroLor.Communication.Net.Http.Api
 Imports PriroLor.Communication.Protocol.Zalvonex.CassaSelf
 Imports PriroLor.Communication.Protocol.Zalvonex.VerificaTicket
 Imports PriroLor.Communication.Protocol.Zalvonex.MemoBet
+Imports PriroLor.IO.FileSystem.Logger
 Imports Status = PriroLor.Communication.Net.Http.Api.ApiResponse.ApiStatus
 
 Public Class HttpCassaSelfApiTests
@@ -121,27 +122,36 @@ Public Class HttpVerificaTicketApiTests
 End Class
 
 Public Class HttpMemoBetApiTests
+    Inherits TempFolder
     Implements IClassFixture(Of StandInServer)
 
     Private ReadOnly fixture As StandInServer
     Private ReadOnly api As MemoBetApi
 
     Public Sub New(fixture As StandInServer)
-        Gate.Open()
         Me.fixture = fixture
         api = New MemoBetApi()
     End Sub
 
     <Fact>
     Public Sub SendRequestReadsTheSlipOfTheCode()
-        Dim slip = api.SendRequest(fixture.BaseAddress & "memobet/ABC123")
-        Assert.Equal(0, slip("errorCode").Value)
-        Assert.Equal("ABC123", slip("cartMemoBetCode").Value)
-        Assert.True(slip("OutComes").Length > 0)
-        Assert.Equal("1X2", slip("OutComes")("0")("AuthorityBetDescription").Value)
-        Dim refused = api.SendRequest(fixture.BaseAddress & "memobet/?code=A-B")
-        Assert.Equal(1, refused("errorCode").Value)
-        Assert.False(refused.ContainsKey("cartMemoBetCode"))
+        Dim lg As New Logger("app") With {.Level = Logger.LogLevels.Debug, .Directory = Folder}
+        Try
+            api.SetLogger(lg)
+            Dim url = fixture.BaseAddress & "memobet/ABC123"
+            Dim slip = api.SendRequest(url)
+            Assert.Equal(0, slip("errorCode").Value)
+            Assert.Equal("ABC123", slip("cartMemoBetCode").Value)
+            Assert.True(slip("OutComes").Length > 0)
+            Assert.Equal("1X2", slip("OutComes")("0")("AuthorityBetDescription").Value)
+            Dim refused = api.SendRequest(fixture.BaseAddress & "memobet/?code=A-B")
+            Assert.Equal(1, refused("errorCode").Value)
+            Assert.False(refused.ContainsKey("cartMemoBetCode"))
+            Assert.True(Threading.SpinWait.SpinUntil(Function() lg.SessionLogs.Count(Function(d) d.Message.EndsWith(url)) = 2, 5000))
+            Assert.Equal({"HttpClient - Request", "HttpClient - Response"}, lg.SessionLogs.Where(Function(d) d.Message.EndsWith(url)).Select(Function(d) d.Class).OrderBy(Function(c) c))
+        Finally
+            lg.Finish()
+        End Try
     End Sub
 
     <Fact>

@@ -20,12 +20,17 @@ Namespace Communication.Net.Http
         Protected Sub New(url As String, cookies As CookieContainer)
             PrireLia.IsAuthorized(ClassId)
             baseRequest = CType(WebRequest.Create(url), HttpWebRequest)
-            baseRequest.CookieContainer = cookies
+            If cookies IsNot Nothing Then
+                baseRequest.CookieContainer = New CookieContainer()
+                baseRequest.CookieContainer.Add(cookies.GetCookies(baseRequest.RequestUri))
+            End If
             baseRequest.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
         End Sub
 
         ''' <summary>
-        ''' With cookies Nothing the request sends no cookies and keeps none it receives.
+        ''' The request sends the cookies that cookies holds for url from a container of its own, so
+        ''' the reply's cookies are read into HttpResponse.GetCookies() and never stored in cookies.
+        ''' With cookies Nothing the request sends no cookies and reads none it receives.
         ''' </summary>
         Public Shared Function Create(url As String, cookies As CookieContainer) As HttpRequest
             Return New HttpRequest(url, cookies)

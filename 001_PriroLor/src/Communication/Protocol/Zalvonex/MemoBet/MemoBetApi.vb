@@ -231,6 +231,7 @@ Namespace Communication.Protocol.Zalvonex.MemoBet
             Dim jobj As New JObj
 
             Dim client As New HttpClient()
+            client.SetLogger(_logger)
 
             Dim request As HttpRequest = client.CreateHttpRequest(url, True)
             request.Method = "GET"

@@ -10,12 +10,17 @@ Public Class StandInServer
     Public ReadOnly Server As New ZalvonexServer.Server()
 
     Public Sub New()
+        Server.Start(FreePort())
+    End Sub
+
+    ''' <summary>A loopback port that nothing listens on.</summary>
+    Public Shared Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Server.Start(port)
-    End Sub
+        Return port
+    End Function
 
     Public ReadOnly Property BaseAddress As String
         Get

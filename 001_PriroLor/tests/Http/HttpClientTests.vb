@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
 Imports Newtonsoft.Json.Linq
 Imports PriroLor.Communication.Net
 Imports PriroLor.Communication.Net.Http
@@ -55,11 +54,7 @@ Public Class HttpClientTests
     End Sub
 
     Private Shared Function FreeAddress() As String
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Return "http://127.0.0.1:" & port & "/"
+        Return "http://127.0.0.1:" & StandInServer.FreePort() & "/"
     End Function
 
     <Fact>

@@ -168,5 +168,9 @@ Public Class HttpMemoBetApiTests
         Assert.Equal(1.75D, slip("OutComes")("0")("Odd").Value)
         Assert.Equal(True, slip("OutComes")("0")("isFixed").Value)
         Assert.False(api.ParseInfoMemoBet("[{""cart"":{""code"":""S2""}}]").ContainsKey("SystemInfoGroups"))
+        ' A system cart that lists no groups is still read.
+        For Each systemInfo In {"", ",""systemInfo"":{}"}
+            Assert.Equal("S3", api.ParseInfoMemoBet("[{""cart"":{""code"":""S3"",""isSystem"":true" & systemInfo & "}}]")("cartMemoBetCode").Value)
+        Next
     End Sub
 End Class

@@ -44,6 +44,8 @@ Public Class WalletWebApiTests
         Assert.Equal(1250, issued.Data("RealBalance").Value)
         Assert.Equal(1250, issued.Data("AvailableBalance").Value)
         Assert.Equal(CInt(EntityState.Active), CInt(issued.Data("State").Value))
+        ' The server's local time comes back as local time.
+        Assert.Equal(DateTimeKind.Local, CDate(issued.Data("CreatedOn").Value).Kind)
 
         Dim info = api.InfoVoucher(code)
         Assert.True(info.Ok, info.StatusDescription)

@@ -109,9 +109,9 @@ Namespace Communication.Protocol.Zalvonex.MemoBet
                     jobj("cartWinningBonus").Set(memoBet.Cart.WinningBonus)
                     jobj("cartNote").Set(memoBet.Cart.note)
 
-                    ' Groups are read only for system carts, under keys "0", "1", ... in list
+                    ' Groups are read only for system carts that list them, under keys "0", "1", ... in list
                     ' order; two groups give SystemInfoGroups("0") and SystemInfoGroups("1").
-                    If (memoBet.Cart.IsSystem) Then
+                    If memoBet.Cart.IsSystem AndAlso memoBet.Cart.SystemInfo IsNot Nothing AndAlso memoBet.Cart.SystemInfo.Groups IsNot Nothing Then
                         i = 0
                         For Each oGroup As Group In memoBet.Cart.SystemInfo.Groups
                             jobj("SystemInfoGroups")(CStr(i))("rows").Set(oGroup.Rows)

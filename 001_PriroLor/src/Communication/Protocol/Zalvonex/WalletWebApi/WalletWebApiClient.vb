@@ -61,7 +61,7 @@ Friend Class WalletWebApiClient
         ' The same settings serve both directions: dates travel as \/Date(ticks)\/ and keep their
         ' DateTimeKind, with no conversion to local or UTC time.
         Me.jsonSetting.DateFormatHandling = DateFormatHandling.MicrosoftDateFormat
-        Me.jsonSetting.DateTimeZoneHandling = DateTimeZoneHandling.Unspecified
+        Me.jsonSetting.DateTimeZoneHandling = DateTimeZoneHandling.RoundtripKind
     End Sub
 
     '################################################################################################################################

@@ -5,6 +5,7 @@ using CommandLineParser.Exceptions;
 using System.Diagnostics;
 using System.IO;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using CommandLineParser.Validation;
 
 namespace RunElevation
@@ -165,10 +166,9 @@ namespace RunElevation
                     options.AdditionalArguments = "";
                     foreach (string arg in parser.AdditionalArgumentsSettings.AdditionalArguments)
                     {
-                        // Each argument gets a leading space, so "a b" becomes " a b". Arguments
-                        // are joined without quoting, so one that contains spaces splits into
-                        // several for the started program.
-                        options.AdditionalArguments = options.AdditionalArguments + " " + arg;
+                        // Each argument gets a leading space, so a and b become " a b". An argument
+                        // with spaces or quotes is quoted, so the started program gets it whole.
+                        options.AdditionalArguments = options.AdditionalArguments + " " + Quote(arg);
                     }
                  }
                 return options;
@@ -178,6 +178,16 @@ namespace RunElevation
             // parser shows usage instead.
             return null;
         } // Parse
+
+        // Quotes by the Windows command-line rules: backslashes are doubled only before a quote,
+        // the argument's own or the closing one.
+        private static string Quote(string arg)
+        {
+            if (arg.Length > 0 && arg.IndexOfAny(new[] { ' ', '\t', '\n', '\v', '"' }) < 0)
+                return arg;
+            string quoted = Regex.Replace(arg, @"(\\*)""", @"$1$1\""");
+            return "\"" + Regex.Replace(quoted, @"(\\+)$", "$1$1") + "\"";
+        }
 
         public static int Run(Options options)
         {

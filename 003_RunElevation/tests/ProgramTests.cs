@@ -61,6 +61,16 @@ namespace RunElevation.Tests
             Assert.True(File.Exists(this.pwdFile));
         }
 
+        [Fact]
+        public void PassesAnArgumentWithSpacesWhole()
+        {
+            string file = Path.Combine(this.dir, "pwd file.txt");
+
+            Run("-p", this.sh, this.script, "\"" + file + "\"", "0");
+
+            Assert.True(File.Exists(file));
+        }
+
         [Theory]
         [InlineData("-w")]
         [InlineData("-s")]

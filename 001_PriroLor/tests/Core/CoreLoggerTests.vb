@@ -131,6 +131,66 @@ Public Class CoreLoggerTests
         End Try
     End Sub
 
+    ' An archive run that fails, here because another program holds the archive open, leaves the
+    ' archive and the loose day as they were; the next run archives that day.
+    <Fact>
+    Public Sub AFailedArchiveRunKeepsTheArchivedDays()
+        LogOnce(Nothing, "vecchio")
+        File.Move(DayFile(0), DayFile(2))
+        LogOnce(Nothing, "ieri")
+        File.Move(DayFile(0), DayFile(1))
+        Dim zip = Path.Combine(Folder, "app-logs.zip")
+        Using locked As New FileStream(zip, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Dim lg As New Logger("app")
+            Try
+                lg.Directory = Folder
+            Finally
+                lg.Finish()
+            End Try
+        End Using
+        Assert.Equal({DayName(2)}, Logger.LoadLogsListFromFiles({zip}).Keys)
+        Assert.True(File.Exists(DayFile(1)))
+        LogOnce(Nothing, "oggi")
+        Assert.Equal({"vecchio", "ieri"}, Logger.LoadLogsListFromFiles({zip}).OrderBy(Function(p) p.Key).Select(Function(p) p.Value.Single().Message))
+    End Sub
+
+    ' Archived entries are UTF-8, so accented letters read back unchanged by every reader.
+    <Fact>
+    Public Sub ArchivedMessagesKeepAccentedLetters()
+        LogOnce(Nothing, "caffè già pagato")
+        File.Move(DayFile(0), DayFile(1))
+        Dim zip = Path.Combine(Folder, "app-logs.zip")
+        Dim lg As New Logger("app")
+        Try
+            lg.Directory = Folder
+            Assert.Equal("caffè già pagato", lg.AllLogs.Single().Message)
+        Finally
+            lg.Finish()
+        End Try
+        Assert.Equal("caffè già pagato", Logger.LoadLogsFromFiles({zip}).Single().Message)
+        Assert.Equal("caffè già pagato", Logger.LoadLogsListFromFiles({zip})(DayName(1)).Single().Message)
+    End Sub
+
+    ' A failing LogAdded handler is reported once; the report's own failure is not reported again.
+    <Fact>
+    Public Sub AFailingLogAddedHandlerIsReportedOnce()
+        Dim lg As New Logger("app")
+        Dim calls As Integer = 0
+        Try
+            ' Throws on its first 20 calls, which bounds the run when reports feed back.
+            AddHandler lg.LogAdded, Sub(d)
+                                        If Interlocked.Increment(calls) <= 20 Then Throw New InvalidOperationException("handler")
+                                    End Sub
+            lg.Log(LogLevels.Error, "Cassa", "primo")
+            WaitFor(Function() Volatile.Read(calls) >= 2)
+            Thread.Sleep(300)
+            Assert.Equal(2, Volatile.Read(calls))
+            Assert.Equal({"LogAdded Event", "primo"}, lg.SessionLogs.Select(Function(d) d.Message).OrderBy(Function(m) m).ToArray())
+        Finally
+            lg.Finish()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ShipLogZipExportsEveryDayAndLeavesTheFolderAsItIs()
         LogOnce(Nothing, "ieri")

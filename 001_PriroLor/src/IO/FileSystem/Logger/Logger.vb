@@ -246,14 +246,13 @@ Public NotInheritable Class Logger
     End Function
 
     ''' <summary>
-    ''' On an unparsable string this returns Date.MinValue, never Nothing, so such a name counts as
-    ''' older than any cut-off.
+    ''' On an unparsable string this returns Nothing, so the callers leave such a name alone.
     ''' </summary>
     Private Function GetDateFromString(str As String) As Date?
         Try
             Return Date.ParseExact(str, "yyyy-MM-dd", CultureInfo.CurrentCulture)
         Catch
-            Return Date.MinValue
+            Return Nothing
         End Try
     End Function
 
@@ -405,12 +404,12 @@ Public NotInheritable Class Logger
                                     ' run.
                                     If logContent IsNot Nothing Then
                                         ' UpdateEntry replaces an already archived day rather than
-                                        ' failing on a duplicate name. Written as ASCII, the way
-                                        ' the readers decode it: the default encoding adds a BOM.
+                                        ' failing on a duplicate name. Written as UTF-8 without a
+                                        ' BOM, the way the readers decode it.
                                         If Not zip.ContainsEntry(logName) Then
-                                            zip.AddEntry(logName, logContent, Text.Encoding.ASCII)
+                                            zip.AddEntry(logName, logContent, New Text.UTF8Encoding(False))
                                         Else
-                                            zip.UpdateEntry(logName, logContent, Text.Encoding.ASCII)
+                                            zip.UpdateEntry(logName, logContent, New Text.UTF8Encoding(False))
                                         End If
                                         If deleteAdded Then .DeleteFile(oldFilePath)
                                     End If
@@ -427,8 +426,9 @@ Public NotInheritable Class Logger
             End With
         Catch ex As Exception
             Me.Log(LogLevels.Error, "Logger", "Create/Save zip file: " & zipPath, ex)
-            ' On any failure the archive at zipPath is deleted, including days archived earlier.
-            My.Computer.FileSystem.DeleteFile(zipPath)
+            ' Only ShipLogZip's copy is discarded on failure, so the export reports it; the archive
+            ' itself keeps the days archived earlier.
+            If zipPath = LogZipTempPath Then My.Computer.FileSystem.DeleteFile(zipPath)
         End Try
     End Sub
 #End Region
@@ -492,9 +492,7 @@ Public NotInheritable Class Logger
                                     If entry IsNot Nothing Then
                                         Using ms As New System.IO.MemoryStream
                                             entry.Extract(ms)
-                                            ' Decoded as ASCII, so any byte above 0x7F reads back
-                                            ' as '?'.
-                                            Dim content As List(Of LogData) = GetLogDataListFromString(Text.Encoding.ASCII.GetString(ms.ToArray))
+                                            Dim content As List(Of LogData) = GetLogDataListFromString(Text.Encoding.UTF8.GetString(ms.ToArray))
                                             If content IsNot Nothing Then list.AddRange(content)
                                         End Using
                                     End If
@@ -639,7 +637,9 @@ Public NotInheritable Class Logger
                 RaiseEvent LogAdded(logItem)
             Catch ex2 As Runtime.InteropServices.COMException
             Catch ex As Exception
-                Me.Log(LogLevels.Critical, "Logger", "LogAdded Event", ex)
+                ' A failure on the report of a failure is not reported again, so a handler that
+                ' always throws adds one report per entry.
+                If logItem.Class <> "Logger" OrElse logItem.Message <> "LogAdded Event" Then Me.Log(LogLevels.Critical, "Logger", "LogAdded Event", ex)
             End Try
         End If
     End Sub
@@ -808,7 +808,7 @@ Public NotInheritable Class Logger
                                     If entry IsNot Nothing Then
                                         Dim ms As New System.IO.MemoryStream
                                         entry.Extract(ms)
-                                        data = GetLogDataListFromString(Text.Encoding.ASCII.GetString(ms.ToArray))
+                                        data = GetLogDataListFromString(Text.Encoding.UTF8.GetString(ms.ToArray))
                                         If data IsNot Nothing Then ret.AddRange(data) Else Throw New Exception("Errore nella deserializzazione della entry.")
                                     End If
                                 Catch ex As Exception
@@ -869,7 +869,7 @@ Public NotInheritable Class Logger
                                     If entry IsNot Nothing Then
                                         Dim ms As New System.IO.MemoryStream
                                         entry.Extract(ms)
-                                        data = GetLogDataListFromString(Text.Encoding.ASCII.GetString(ms.ToArray))
+                                        data = GetLogDataListFromString(Text.Encoding.UTF8.GetString(ms.ToArray))
                                         If data IsNot Nothing Then
                                             If Not ret.ContainsKey(entry.FileName) Then
                                                 ret.Add(entry.FileName, data)

@@ -21,6 +21,14 @@ Public Class UtilCasualTests
         Assert.Equal({-1, 0, 1}, Enumerable.Range(0, 200).Select(Function(i) c.NextInt(-1, 1)).Distinct().OrderBy(Function(v) v))
     End Sub
 
+    ' Like the parameterless overload, an explicit maximum of Integer.MaxValue does not overflow.
+    <Fact>
+    Public Sub ExplicitMaximumAtIntegerMaxValueDoesNotOverflow()
+        Dim c As New Casual(3)
+        Assert.InRange(c.NextInt(Integer.MaxValue), 0, Integer.MaxValue)
+        Assert.Equal(Integer.MaxValue - 1, c.NextInt(Integer.MaxValue - 1, Integer.MaxValue))
+    End Sub
+
     <Fact>
     Public Sub AtIntegerMaxValueTheMaximumItselfIsNeverReturned()
         Dim c As New Casual(3, Integer.MaxValue - 1)

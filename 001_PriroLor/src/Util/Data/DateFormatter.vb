@@ -53,11 +53,15 @@ Public Class DateFormatter
     End Property
     '################################## Methdos
     Public Function [Set](ByVal str As String, Optional ByVal format As String = "", Optional ByVal culture As String = "") As Boolean
+        Dim parsed As Date, ok As Boolean
         If format IsNot Nothing AndAlso format <> "" Then
-            Return Date.TryParseExact(str, format, If(culture Is Nothing OrElse culture = "", Nothing, System.Globalization.CultureInfo.CreateSpecificCulture(culture)), System.Globalization.DateTimeStyles.None, dtTime)
+            ok = Date.TryParseExact(str, format, If(culture Is Nothing OrElse culture = "", Nothing, System.Globalization.CultureInfo.CreateSpecificCulture(culture)), System.Globalization.DateTimeStyles.None, parsed)
         Else
-            Return Date.TryParse(str, dtTime)
+            ok = Date.TryParse(str, parsed)
         End If
+        ' A failed parse keeps the stored time.
+        If ok Then Me.dtTime = parsed
+        Return ok
     End Function
     Public Function [Get](Optional ByVal format As String = "", Optional ByVal culture As String = "") As String
         Try

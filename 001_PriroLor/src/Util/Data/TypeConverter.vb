@@ -1414,8 +1414,9 @@ Namespace Util.Data
         Public Function SetInt64(Val As Double) As TypeConverter
 
             ' Values outside the Int64 range are ignored. CLng rounds any fraction in the same way
-            ' as CUInt.
-            If Val >= Int64.MinValue AndAlso Val <= Int64.MaxValue Then Me.SetInt64(CLng(Val))
+            ' as CUInt. Int64.MaxValue reads as 2^63 in Double, just outside the range, so that
+            ' bound is exclusive.
+            If Val >= Int64.MinValue AndAlso Val < Int64.MaxValue Then Me.SetInt64(CLng(Val))
 
             Return Me
 
@@ -1472,7 +1473,9 @@ Namespace Util.Data
         Public Function SetUInt64(Val As Double) As TypeConverter
 
             ' Negative values are ignored. CULng rounds any fraction to the nearest integer.
-            If Val >= 0 AndAlso Val <= UInt64.MaxValue Then Me.SetUInt64(CULng(Val))
+            ' UInt64.MaxValue reads as 2^64 in Double, just outside the range, so that bound is
+            ' exclusive.
+            If Val >= 0 AndAlso Val < UInt64.MaxValue Then Me.SetUInt64(CULng(Val))
 
             Return Me
 

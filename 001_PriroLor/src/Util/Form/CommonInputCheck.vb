@@ -73,7 +73,9 @@ Public Class CommonInputCheck
 			txSender.Text = "-"
 			txSender.Select(1, 0)
 			Return False
-		ElseIf CStr(Val(txSender.Text)) <> txSender.Text Then
+		' Val gives a Double, whose text turns 16 or more digits into a rounded exponent, so text
+		' that is already an Int64 in its plain form is kept as it is.
+		ElseIf CStr(Val(txSender.Text)) <> txSender.Text AndAlso Not (Int64.TryParse(txSender.Text, Nothing) AndAlso Int64.Parse(txSender.Text).ToString = txSender.Text) Then
 			txSender.Text = Val(txSender.Text)
 			txSender.Select(txSender.TextLength, 0)
 			Return False

@@ -89,7 +89,9 @@ Namespace Util.Misc
         ''' </summary>
         ''' <param name="maxValue">The maximum value to be generated at most.</param>
         Public Function [NextInt](ByVal maxValue As Integer) As Integer
-            ' Returns 0 to maxValue inclusive, e.g. 5 gives 0 to 5.
+            ' Returns 0 to maxValue inclusive, e.g. 5 gives 0 to 5. At Integer.MaxValue, as in the
+            ' parameterless overload, that value itself is never returned.
+            If maxValue = Integer.MaxValue Then Return random.Next(Integer.MaxValue)
             Return random.Next(maxValue + 1)
         End Function
 
@@ -99,6 +101,7 @@ Namespace Util.Misc
         ''' <param name="minValue">The minimum value to be generated at least.</param>
         ''' <param name="maxValue">The maximum value to be generated at most.</param>
         Public Function [NextInt](ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
+            If maxValue = Integer.MaxValue Then Return random.Next(minValue, Integer.MaxValue)
             Return random.Next(minValue, maxValue + 1)
         End Function
 

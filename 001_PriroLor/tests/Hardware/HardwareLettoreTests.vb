@@ -12,6 +12,8 @@ Public Class HardwareReader
 
     Public ReadOnly Events As New BlockingCollection(Of String)
     Public ReadOnly Written As New ConcurrentQueue(Of String)
+    ''' <summary>Runs on the worker before each primitive, holding cmdLock but not yet hidLock.</summary>
+    Public BeforeWrite As Action(Of Byte())
 
     Public Sub New(Optional readTimeoutMs As Integer = 20000)
         hid_readTimeout = readTimeoutMs
@@ -21,8 +23,21 @@ Public Class HardwareReader
 
     Protected Overrides Function WritePrimitiveHid(values As Byte(), numOfReads As Short, Optional sendEventBack As Boolean = True, Optional extErrorType As L2016ErrorType? = Nothing) As Byte()
         Written.Enqueue(String.Join(",", values))
+        If BeforeWrite IsNot Nothing Then BeforeWrite(values)
         Return MyBase.WritePrimitiveHid(values, numOfReads, sendEventBack, extErrorType)
     End Function
+
+    ''' <summary>One primitive on the caller's thread; only errors come as events.</summary>
+    Public Function Send(values As Byte(), numOfReads As Short) As Byte()
+        Return WritePrimitiveHid(values, numOfReads, False)
+    End Function
+
+    ''' <summary>Closes the device handle, as unplugging the reader leaves it.</summary>
+    Public Sub Unplug()
+        SyncLock hidLock
+            hid_USB.CloseDevice()
+        End SyncLock
+    End Sub
 
     Public Function NextEvent(Optional timeoutMs As Integer = 5000) As String
         Dim e As String = Nothing
@@ -172,6 +187,41 @@ Public Class HardwareLettoreTests
         Finally
             r.Halt()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFailedReadIsAnErrorAndTheReaderGoesOn()
+        Dim r As New HardwareReader()
+        Try
+            Assert.NotNull(r.Send({1, 0, 0, 0, 0, 0, 0, 0}, 1))
+            r.Unplug()
+            Assert.Null(r.Send({1, 0, 0, 0, 0, 0, 0, 0}, 1))
+            Assert.Equal("InternalModuleError", r.NextEvent())
+            Assert.Equal(New Byte() {1, 1, 1, 0, 0, 0, 0, 0}, r.Send({1, 0, 0, 0, 0, 0, 0, 0}, 1))
+        Finally
+            r.Halt()
+        End Try
+    End Sub
+
+    ' The worker holds cmdLock while it runs a command: during a read that waits for a second reply,
+    ' or between the two halves of a barcode.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub FinishEndsAtOnceWhileTheWorkerIsBusy(print As Boolean)
+        Dim r As New HardwareReader()
+        Dim busy As New Threading.ManualResetEventSlim()
+        r.BeforeWrite = Sub(v)
+                            If v(0) <> If(print, 16, 1) Then Return
+                            busy.Set()
+                            If print Then Threading.Thread.Sleep(300)
+                        End Sub
+        Assert.True(r.Start())
+        If print Then r.AddPrintBarCode128("PRIRO", 60) Else r.AddPrimitive("1,0,0,0,0,0,0,0", 2)
+        Assert.True(busy.Wait(5000))
+        Threading.Thread.Sleep(100)
+        Assert.True(Task.Run(Function() r.Finish()).Wait(3000))
+        r.Halt()
     End Sub
 
     ' "A" is 46 modules: start B, one symbol, check, stop; each begins and ends with a bar.

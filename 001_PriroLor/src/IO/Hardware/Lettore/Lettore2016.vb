@@ -100,13 +100,14 @@ Public Class Lettore2016
     End Function
 
     Public Overridable Function Finish() As Boolean
-        ' Locks are taken in the order hidLock, then cmdLock, then listLock. The worker thread is
+        ' The interrupt is set before any lock, so a read in progress ends at once. Locks are then
+        ' taken in the worker's order: cmdLock, then hidLock, then listLock. The worker thread is
         ' not joined; it leaves its loop on the next threadOn check.
-        SyncLock hidLock
-            'Interrupt comando in esecuzione al momento
-            SetInterrupted(True)
+        'Interrupt comando in esecuzione al momento
+        SetInterrupted(True)
 
-            SyncLock cmdLock
+        SyncLock cmdLock
+            SyncLock hidLock
                 threadOn = False
 
                 SyncLock listLock
@@ -531,7 +532,7 @@ Public Class Lettore2016
                 For i = 1 To numOfReads
                     If ReadHidWithCallback() AndAlso hid_Response IsNot Nothing Then
                         Dim data As String = hid_Response.Data.Skip(1).Aggregate("", Function(str As String, b As Byte) str & "-" & b)
-                        Log(Logger.LogLevels.Debug, "Lettore2016 - WritePrimitiveHid", "HidResponse: (" & hid_Response.Data.Skip(1).Count & ") " & data.Substring(1))
+                        Log(Logger.LogLevels.Debug, "Lettore2016 - WritePrimitiveHid", "HidResponse: (" & hid_Response.Data.Skip(1).Count & ") " & Mid(data, 2))
                     End If
                 Next
 
@@ -561,7 +562,7 @@ Public Class Lettore2016
 
                 ' A reply is accepted only if its first data byte echoes the command code that was
                 ' sent.
-                If hid_Response.Status = HidLibrary.HidDeviceData.ReadStatus.Success And hid_Response.Data.Length > 0 And hid_Response.Data(1) = values(0) Then
+                If hid_Response.Status = HidLibrary.HidDeviceData.ReadStatus.Success AndAlso hid_Response.Data.Length > 1 AndAlso hid_Response.Data(1) = values(0) Then
                     If sendEventBack Then
                         Dim data As String = hid_Response.Data.Skip(1).Aggregate("", Function(str As String, b As Byte) str & "," & b)
                         SendResponse(L2016CommandType.Primitive, data.Substring(1))

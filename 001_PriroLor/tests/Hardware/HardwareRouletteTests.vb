@@ -79,9 +79,21 @@ End Class
 Public Class HardwareManager
     Inherits RouletteManager
 
+    Public Online As Boolean = False
+
     Public Sub New(file As String)
         MyBase.New(file)
     End Sub
+
+    Protected Overrides ReadOnly Property Connected As Boolean
+        Get
+            Return Online
+        End Get
+    End Property
+
+    Public Function Reply(body As String) As Boolean
+        Return ParseInput(Chr(STX) & body & Chr(ETX))
+    End Function
 
     Public ReadOnly Property BasePolling As Integer
         Get
@@ -328,6 +340,47 @@ Public Class HardwareRouletteTests
     <InlineData(37, 255)>
     Public Sub NumeroDaPosizioneFollowsTheWheel(posizione As Byte, numero As Byte)
         Assert.Equal(numero, New HardwareRoulette().NumeroDaPosizione(posizione))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutTheLoopASynchronousCommandFailsAtOnce()
+        Dim r As New HardwareRoulette() With {.Online = False}
+        Assert.False(Within(Function() r.GetVersione(sync:=True)))
+        Assert.True(Within(Function() r.Disconnetti()))
+        Assert.Null(r.OpenCommand)
+    End Sub
+
+    <Fact>
+    Public Sub AStoppedMacroKeepsItsPlaceUntilItsThreadEnds()
+        Dim file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "HardwareRoulette" & Guid.NewGuid().ToString("N") & ".json")
+        Dim gate As New ManualResetEventSlim()
+        Try
+            Dim m As New HardwareManager(file) With {.Online = True}
+            Dim started As New BlockingCollection(Of RouletteManager.RouletteMacro)
+            ' Each macro stops at its start until the gate opens, then cancels itself.
+            AddHandler m.MacroStart, Sub(s, e)
+                                         started.Add(e.Macro)
+                                         gate.Wait(5000)
+                                         e.Cancel = True
+                                     End Sub
+            Assert.True(m.Reply(Stati("17", "17", "17")))
+            Assert.True(m.StartMacro(RouletteManager.RouletteMacro.Boot))
+            Dim macro As RouletteManager.RouletteMacro
+            Assert.True(started.TryTake(macro, 5000))
+            Assert.True(Within(Function() m.StopMacro()))
+            Assert.False(m.MacroOn)
+            ' The stopped macro's thread has not ended yet, so a new one cannot start beside it.
+            Assert.False(m.StartMacro(RouletteManager.RouletteMacro.Partita))
+            gate.Set()
+            Assert.True(Within(Function() m.StopMacro()))
+            Assert.Equal(RouletteManager.RouletteMacro.NoMacro, m.MacroTipo)
+            Assert.True(m.StartMacro(RouletteManager.RouletteMacro.Partita))
+            Assert.True(started.TryTake(macro, 5000))
+            Assert.Equal(RouletteManager.RouletteMacro.Partita, macro)
+        Finally
+            gate.Set()
+            System.IO.File.Delete(file)
+        End Try
     End Sub
 
     <Fact>

@@ -528,7 +528,8 @@ Namespace IO.Hardware.Roulette
             If Not sync Then Return True
 
             ' This wait has no timeout of its own and runs on the caller's thread, checking every
-            ' 10 ms. It ends only when EndCommand sets Result.
+            ' 10 ms. It ends only when EndCommand sets Result; with the port closed ThreadSub is not
+            ' running to end the command, so it is cleared below and the call fails.
             Do
                 SyncLock waitCmd.Lock
                     Dim waitTmp As RouletteWaitStatus = waitCmd.Item 'punto sul puntatore perchè modifico l'oggetto
@@ -539,6 +540,7 @@ Namespace IO.Hardware.Roulette
                     End If
                     waitTmp = Nothing 'lo libero subito perchè la lock arriva fino eventuale Return di chiusura dopo il loop
                 End SyncLock
+                If Not IsConnected Then ClearCommand()
                 Threading.Thread.Sleep(10)
             Loop
         End Function
@@ -765,6 +767,7 @@ Namespace IO.Hardware.Roulette
                 Return False
             End If
             Dim parsingOk As Boolean = False
+            Dim atteso As Boolean = False
             Dim cmd As RouletteCommand = CType(Asc(stringa.Substring(1, 1)), RouletteCommand)
             Dim params As Util.Json.JObj = Nothing
 
@@ -779,9 +782,10 @@ Namespace IO.Hardware.Roulette
                         ' commandStatus.Params; the Select below reads this clone to record the
                         ' values actually sent. For a reply nobody was waiting for, params stays
                         ' Nothing, so the parameter-driven cases throw and the reply is dropped
-                        ' without an error event.
+                        ' without an error event. The command is ended only once the reply is
+                        ' parsed, so a waiting call sees the updated status or the failure.
                         If .Params IsNot Nothing Then params = .Params.Clone()
-                        EndCommand(cmd)
+                        atteso = True
                         parsingOk = True
                     End If
                 End With
@@ -953,13 +957,14 @@ Namespace IO.Hardware.Roulette
                         End With
 
                     End SyncLock
+                    If atteso Then EndCommand(cmd)
                     Log(Logger.LogLevels.Debug, "Roulette", "ParseInput: " & stringa, Nothing)
                 Catch ex As Exception
                     ' Errors are reported only when parsingOk is already set; otherwise a bad
                     ' frame is silently dropped.
                     If parsingOk Then
                         Log(Logger.LogLevels.Error, "Roulette", "ParseInput", New Exception("Parsing comando: " & stringa, ex))
-                        __CommandError(cmd, RouletteCommandError.RespParsing)
+                        If atteso Then EndCommand(cmd, RouletteCommandError.RespParsing) Else __CommandError(cmd, RouletteCommandError.RespParsing)
                     End If
                     Return False
                 End Try

@@ -699,7 +699,8 @@ Namespace IO.Hardware.Roulette
                         Return True
                     Else
                         If macroStatus.Item.IsOn Then
-                            macroStatus.Item.Macro = RouletteMacro.NoMacro
+                            ' The macro stays set until its thread ends in ExecMacro's Finally, so
+                            ' StartMacro cannot run a second macro beside it.
                             macroStatus.Item.IsOn = False
                             Return True
                         End If

@@ -93,22 +93,25 @@ Namespace IO.Hardware
                 End If
                 name = name.ToLowerInvariant
 
-                Dim query As New System.Management.ManagementObjectSearcher("root\cimv2", _
+                Using query As New System.Management.ManagementObjectSearcher("root\cimv2", _
                        "SELECT * FROM Win32_PnPEntity WHERE ClassGuid=""{4d36e978-e325-11ce-bfc1-08002be10318}""")
+                    Using found As System.Management.ManagementObjectCollection = query.Get
 
-                Dim item As System.Management.ManagementObject
-                For Each item In query.Get
-                    Dim tmpName As String = CStr(item("Name"))
-                    ' Both sides are lowercased, so the match ignores case. The first matching
-                    ' device wins.
-                    If tmpName.ToLowerInvariant.Contains(name) Then
-                        ' InStrRev is 1-based and Substring is 0-based, so the text between the
-                        ' last "(" and the last ")" is taken. For example, "USB Serial Device
-                        ' (COM3)" gives position 19 and length 24 - 20 = 4, which is "COM3".
-                        Dim position As Integer = InStrRev(tmpName, "(")
-                        Return tmpName.Substring(position, InStrRev(tmpName, ")") - (position + 1))
-                    End If
-                Next
+                        Dim item As System.Management.ManagementObject
+                        For Each item In found
+                            Dim tmpName As String = CStr(item("Name"))
+                            ' Both sides are lowercased, so the match ignores case. The first matching
+                            ' device wins.
+                            If tmpName.ToLowerInvariant.Contains(name) Then
+                                ' InStrRev is 1-based and Substring is 0-based, so the text between the
+                                ' last "(" and the last ")" is taken. For example, "USB Serial Device
+                                ' (COM3)" gives position 19 and length 24 - 20 = 4, which is "COM3".
+                                Dim position As Integer = InStrRev(tmpName, "(")
+                                Return tmpName.Substring(position, InStrRev(tmpName, ")") - (position + 1))
+                            End If
+                        Next
+                    End Using
+                End Using
             Catch mex As System.Management.ManagementException
                 Log(LogLevels.[Error], "SerialCom", "FindComByPeripheralName - An error occurred while querying for WMI data", mex)
             End Try

@@ -525,7 +525,10 @@ Protected Const MAX_TENTATIVI_ESPULSIONE As Byte = 3
                 _timeoutLettura.ItemSync = timeoutLettura
                 ' The scanner is opened before the reader.
                 If Not OpenScanner() Then Return ProscanResp.ImpossibileConnettereScanner
-                If Not OpenLettore() Then Return ProscanResp.ImpossibileConnettereLettore
+                If Not OpenLettore() Then
+                    CloseScanner()
+                    Return ProscanResp.ImpossibileConnettereLettore
+                End If
                 Status = ProscanStatus.Disattivato
             End SyncLock
 
@@ -549,6 +552,9 @@ Protected Const MAX_TENTATIVI_ESPULSIONE As Byte = 3
             SyncLock _status.Lock
                 Select Case _status.Item
                     Case ProscanStatus.Deinizializzato
+                        ' A communication error ends the worker with the devices still open.
+                        CloseLettore()
+                        CloseScanner()
                         Return ProscanResp.GiaOk
                     Case ProscanStatus.Disattivato
                         'Controllo per evitare di superare precedenti comandi

@@ -62,6 +62,7 @@ Public Class CoreJsonNetTests
     <InlineData("{""Name"":""plain""}", "plain")>
     <InlineData("{""Name"":{""@a"":""1""}}", "")>
     <InlineData("{""Name"":{}}", "")>
+    <InlineData("{""Name"":null}", Nothing)>
     Public Sub XmlStringConverterReadsStringsAndObjects(json As String, expected As String)
         Assert.Equal(expected, JsonConvert.DeserializeObject(Of CoreJsonXml)(json, New XmlStringConverter()).Name)
     End Sub

@@ -111,6 +111,29 @@ Public Class UtilJObjTests
     End Sub
 
     <Fact>
+    Public Sub ACycleBelowAChildIsCountedAndSerialized()
+        Dim j = Sample()
+        j("b")("loop")("self") = j("b")("loop")
+        Assert.Equal(2, j.Length)
+        Assert.Equal(3, j("b").Length)
+        Dim k As New JObj()
+        Assert.True(k.Deserialize(j.Serialize()))
+        Assert.Same(k("b")("loop"), k("b")("loop")("self"))
+    End Sub
+
+    <Fact>
+    Public Sub TypeNamesAreReadOnlyForPlainValues()
+        Dim j As New JObj(New String() {"x", "y"})
+        j("list").Set(New List(Of Integer) From {1, 2})
+        Dim k As New JObj()
+        Assert.True(k.Deserialize(j.Serialize()))
+        Assert.Equal(New String() {"x", "y"}, k.Value)
+        Assert.Equal(New List(Of Integer) From {1, 2}, k("list").Value)
+        Assert.False(k.Deserialize("{""Valore"":{""$type"":""System.Text.StringBuilder, mscorlib"",""Capacity"":32}}"))
+        Assert.IsType(Of String())(k.Value)
+    End Sub
+
+    <Fact>
     Public Sub XmlBecomesAttributesValuesAndIndexedRepeats()
         Dim j = JObj.FromXml("<?xml version=""1.0""?><r a=""1""><i>x</i><i k=""v"">y</i><i>z</i><e/></r>")
         Assert.Equal("version=""1.0""", j("?xml").Value)

@@ -213,10 +213,13 @@ Public Class JObj
 		End Get
 	End Property
 
-	Protected Function HasCircularChild(instance As JObj, Optional level As Integer = 0) As Boolean
+	Protected Function HasCircularChild(instance As JObj, Optional level As Integer = 0, Optional visited As HashSet(Of JObj) = Nothing) As Boolean
 		If level > 0 AndAlso Object.ReferenceEquals(Me, instance) Then Return True
+		' Un nodo già visitato chiude un ciclo che non passa per instance
+		If visited Is Nothing Then visited = New HashSet(Of JObj)
+		If Not visited.Add(Me) Then Return False
 		For Each o In items.Values
-			If o.HasCircularChild(instance, level + 1) Then Return True
+			If o.HasCircularChild(instance, level + 1, visited) Then Return True
 		Next
 		Return False
 	End Function
@@ -434,7 +437,8 @@ Public Class JObj
 			If aes IsNot Nothing Then serializedString = aes.Decrypt(serializedString)
 			Return LoadObject(JsonConvert.DeserializeObject(Of JObj)(serializedString, New JsonSerializerSettings() With
 					{
-						.TypeNameHandling = TypeNameHandling.Auto
+						.TypeNameHandling = TypeNameHandling.Auto,
+						.SerializationBinder = New JObjSerializationBinder()
 					}), strategy)
 		Catch ex As Exception
 			Return False
@@ -562,6 +566,30 @@ Public Class JObj
 				prop.ShouldSerialize = Function(o) (CType(o, JObj)).Length > 0
 			End If
 			Return prop
+		End Function
+	End Class
+
+	''' <summary>
+	''' Ammette nei $type letti solo i tipi che un valore JSON scritto da Serialize può avere:
+	''' primitivi, stringhe, date, Guid, enum, JObj, e array, List o Dictionary di questi.
+	''' </summary>
+	Protected Class JObjSerializationBinder
+		Inherits DefaultSerializationBinder
+
+		Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+			Dim t As Type = MyBase.BindToType(assemblyName, typeName)
+			If Not IsPlainType(t) Then Throw New JsonSerializationException("Tipo non ammesso: " & typeName)
+			Return t
+		End Function
+
+		Private Shared Function IsPlainType(t As Type) As Boolean
+			If t.IsArray Then Return IsPlainType(t.GetElementType())
+			If t.IsGenericType Then
+				Dim d As Type = t.GetGenericTypeDefinition()
+				Return (d Is GetType(List(Of )) OrElse d Is GetType(Dictionary(Of ,)) OrElse d Is GetType(Nullable(Of ))) AndAlso t.GetGenericArguments().All(AddressOf IsPlainType)
+			End If
+			Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(Object) OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse
+				t Is GetType(DateTime) OrElse t Is GetType(DateTimeOffset) OrElse t Is GetType(TimeSpan) OrElse t Is GetType(Guid) OrElse GetType(JObj).IsAssignableFrom(t)
 		End Function
 	End Class
 

@@ -163,6 +163,8 @@ Namespace Util.Json.Net
                     Return String.Empty
                 Case Linq.JTokenType.String
                     Return token.ToObject(Of String)()
+                Case Linq.JTokenType.Null
+                    Return Nothing
                 Case Else
                     Throw New Exception(String.Format("Unexpected token parsing XmlString. Expected String or Object, got {0}.", token.Type))
             End Select

@@ -14,6 +14,45 @@ Public Class CoreNotificationsTests
         Return True
     End Function
 
+    Private Class Counter
+        Public Calls As Integer
+        Public Keep As Boolean = True
+        Public Function OnEvent(e As EventArgs) As Boolean
+            Calls += 1
+            Return Keep
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub TheSameMethodOfTwoObjectsMakesTwoListeners()
+        Dim ev = CreateNotificationEvent(Of EventArgs)(name)
+        Dim a As New Counter(), b As New Counter()
+        Assert.True(ev.AddListener(AddressOf a.OnEvent))
+        Assert.True(AddNotificationListener(Of EventArgs)(name, AddressOf b.OnEvent))
+        Assert.False(ev.AddListener(AddressOf a.OnEvent))
+        FireNotificationEvent(name, EventArgs.Empty)
+        Assert.Equal({1, 1}, {a.Calls, b.Calls})
+        Assert.True(ev.RemoveListener(AddressOf a.OnEvent))
+        FireNotificationEvent(name, EventArgs.Empty)
+        Assert.Equal({1, 2}, {a.Calls, b.Calls})
+        RemoveNotificationEvent(name)
+    End Sub
+
+    <Fact>
+    Public Sub AListenerThatLeftJoinsAgainThroughTheManager()
+        CreateNotificationEvent(Of EventArgs)(name)
+        Dim c As New Counter() With {.Keep = False}
+        Assert.True(AddNotificationListener(Of EventArgs)(name, AddressOf c.OnEvent))
+        FireNotificationEvent(name, EventArgs.Empty)
+        FireNotificationEvent(name, EventArgs.Empty)
+        Assert.Equal(1, c.Calls)
+        Assert.True(AddNotificationListener(Of EventArgs)(name, AddressOf c.OnEvent))
+        Assert.False(AddNotificationListener(Of EventArgs)(name, AddressOf c.OnEvent))
+        FireNotificationEvent(name, EventArgs.Empty)
+        Assert.Equal(2, c.Calls)
+        RemoveNotificationEvent(name)
+    End Sub
+
     <Fact>
     Public Sub FiredEventReachesListenersAndOneReturningFalseIsDropped()
         Dim ev = CreateNotificationEvent(Of EventArgs)(name)

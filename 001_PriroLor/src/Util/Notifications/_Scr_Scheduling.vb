@@ -10,9 +10,9 @@ Namespace Util.Notifications
 
         Private name As String
         ''' <summary>
-        ''' Keys are computed only from the delegate's type name and its method's signature text.
-        ''' Neither the target object nor the declaring class enters them, so a second callback to a
-        ''' same-named method with the same signature counts as already registered.
+        ''' Keys come from ListenerKey: the delegate's type, its method with the declaring class and
+        ''' the target object, so only a callback to the same method of the same object counts as
+        ''' already registered.
         ''' </summary>
         Private listeners As Dictionary(Of String, Func(Of T, Boolean))
         Private lock As New Object
@@ -52,8 +52,8 @@ Namespace Util.Notifications
         Public Function AddListener(ByVal callback As Func(Of T, Boolean)) As Boolean
             If callback Is Nothing Then Return False
             SyncLock Me.lock
-                If Me.listeners.ContainsKey(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString())) Then Return False
-                Me.listeners.Add(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString()), callback)
+                If Me.listeners.ContainsKey(ListenerKey(callback)) Then Return False
+                Me.listeners.Add(ListenerKey(callback), callback)
                 Return True
             End SyncLock
         End Function
@@ -61,7 +61,7 @@ Namespace Util.Notifications
         Public Function RemoveListener(ByVal callback As Func(Of T, Boolean)) As Boolean
             If callback Is Nothing Then Return False
             SyncLock Me.lock
-                Return Me.listeners.Remove(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString()))
+                Return Me.listeners.Remove(ListenerKey(callback))
             End SyncLock
         End Function
 
@@ -75,7 +75,7 @@ Namespace Util.Notifications
                         ' Synchronous callbacks run inside the lock in no guaranteed order; an
                         ' exception from one skips the rest and propagates to the caller.
                         If Not c(e) Then
-                            Me.listeners.Remove(New Security.AesShaEncrypter().GetSha1Base64String(c.ToString() & c.Method.ToString()))
+                            Me.listeners.Remove(ListenerKey(c))
                         End If
                     Else
                         ' The lock is held only while threads start; each removal takes it again
@@ -107,6 +107,16 @@ Namespace Util.Notifications
         ''' </summary>
         Private listeners As Dictionary(Of String, Dictionary(Of String, Object))
         Private lock As Object
+        ''' <summary>
+        ''' A number per listener target, held weakly, so ListenerKey tells apart the objects.
+        ''' </summary>
+        Private listenerTargets As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Object, Object)
+        Private lastListenerTarget As Long
+
+        Friend Function ListenerKey(ByVal callback As [Delegate]) As String
+            Dim target As Object = If(callback.Target Is Nothing, 0L, listenerTargets.GetValue(callback.Target, Function(o) Interlocked.Increment(lastListenerTarget)))
+            Return New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.DeclaringType?.AssemblyQualifiedName & callback.Method.ToString() & target.ToString())
+        End Function
 
         Sub New()
             events = New Dictionary(Of String, Object)
@@ -137,7 +147,7 @@ Namespace Util.Notifications
                             If c IsNot Nothing Then
                                 If Not n.AddListener(c) Then
                                     'there is already
-                                    listeners(eventName).Remove(New Security.AesShaEncrypter().GetSha1Base64String(c.ToString() & c.Method.ToString()))
+                                    listeners(eventName).Remove(ListenerKey(c))
 
                                 End If
                             End If
@@ -193,8 +203,8 @@ Namespace Util.Notifications
             If eventName Is Nothing OrElse eventName.Length = 0 OrElse callback Is Nothing Then Return False
             SyncLock lock
                 If Not listeners.ContainsKey(eventName) Then listeners.Add(eventName, New Dictionary(Of String, Object))
-                If Not listeners(eventName).ContainsKey(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString())) Then
-                    listeners(eventName).Add(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString()), callback)
+                If Not listeners(eventName).ContainsKey(ListenerKey(callback)) Then
+                    listeners(eventName).Add(ListenerKey(callback), callback)
                     ' The listener is recorded first; if the existing event has another argument
                     ' type the call returns False but the record stays. True with no event means
                     ' it waits for creation.
@@ -207,6 +217,15 @@ Namespace Util.Notifications
                     End If
                     Return True
                 Else
+                    ' The record outlives a listener that returned False, so the live event is
+                    ' asked again.
+                    If events.ContainsKey(eventName) Then
+                        Try
+                            Return CType(events(eventName), NotificationEvent(Of T)).AddListener(callback)
+                        Catch
+                            Return False
+                        End Try
+                    End If
                     Return False
                 End If
             End SyncLock
@@ -216,7 +235,7 @@ Namespace Util.Notifications
             If eventName Is Nothing OrElse eventName.Length = 0 OrElse callback Is Nothing Then Return False
             SyncLock lock
                 If Not listeners.ContainsKey(eventName) Then Return False
-                If listeners(eventName).Remove(New Security.AesShaEncrypter().GetSha1Base64String(callback.ToString() & callback.Method.ToString())) Then
+                If listeners(eventName).Remove(ListenerKey(callback)) Then
                     If events.ContainsKey(eventName) Then
                         Try
                             Return CType(events(eventName), NotificationEvent(Of T)).RemoveListener(callback)

@@ -226,6 +226,26 @@ Public Class UtilDataGridViewStatusTests
     End Sub
 
     <Fact>
+    Public Sub ASortSavedOnAClosedFormIsRestoredOnANewGridOfTheSameName()
+        Bind(True, "b", "a", "c")
+        grid.Sort(grid.Columns("Name"), ListSortDirection.Descending)
+        Assert.True(DataGridViewStatus.DgvSaveSortColumn(grid))
+        form.Close()
+        Using form2 As New Form()
+            Dim grid2 As New DataGridView() With {.Name = grid.Name, .AllowUserToAddRows = False,
+                .DataSource = New UtilSortableList(Of UtilKeyedRow)({"b", "a", "c"}.Select(Function(n, i) New UtilKeyedRow With {.Name = n, .Id = i}))}
+            form2.Controls.Add(grid2)
+            form2.Show()
+            Application.DoEvents()
+            Assert.True(DataGridViewStatus.DgvLoadSortColumn(grid2))
+            Assert.Same(grid2.Columns("Name"), grid2.SortedColumn)
+            Assert.Equal({"c", "b", "a"}, RowNames(grid2.Rows))
+            grid2.Columns.Remove("Name")
+            Assert.False(DataGridViewStatus.DgvLoadSortColumn(grid2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub KeysWithNoRowLeftAreDropped()
         Dim list = Bind(True, "a", "b", "c")
         SelectNames("a", "c")

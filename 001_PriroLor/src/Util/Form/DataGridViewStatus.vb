@@ -7,10 +7,10 @@ Namespace Util.Form
 Public Class DataGridViewStatus
 
 	''' <summary>
-	''' Saved state of one grid: sort column, direction and keys of the selected rows.
+	''' Saved state of one grid: sort column name, direction and keys of the selected rows.
 	''' </summary>
 	Protected Class DgvStatus
-		Property SortColumn As DataGridViewColumn = Nothing
+		Property SortColumn As String = Nothing
 		Property SortDirection As System.ComponentModel.ListSortDirection = System.ComponentModel.ListSortDirection.Ascending
 		''' <summary> HashSet con le righe selezionate. E' possibile memorizzare o le stringhe o gli hashValues delle righe selezionate. </summary>
 		Property SelectedRows As HashSet(Of Object) = New HashSet(Of Object)
@@ -51,14 +51,15 @@ Public Class DataGridViewStatus
 				currentStatus.SortColumn = Nothing
 				Return False
 		End Select
-		currentStatus.SortColumn = dgv.SortedColumn
+		currentStatus.SortColumn = dgv.SortedColumn?.Name
 		Return True
 	End Function
 
 	Public Shared Function DgvLoadSortColumn(dgv As DataGridView) As Boolean
 		Dim currentStatus As DgvStatus = Status(dgv)
-		If currentStatus Is Nothing OrElse currentStatus.SortColumn Is Nothing Then Return False
-		dgv.Sort(currentStatus.SortColumn, currentStatus.SortDirection)
+		' The column is looked up by name in this grid, which may be a new instance of the saved one.
+		If currentStatus Is Nothing OrElse currentStatus.SortColumn Is Nothing OrElse dgv.Columns(currentStatus.SortColumn) Is Nothing Then Return False
+		dgv.Sort(dgv.Columns(currentStatus.SortColumn), currentStatus.SortDirection)
 		Return True
 	End Function
 

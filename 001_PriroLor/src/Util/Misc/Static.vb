@@ -148,19 +148,22 @@ Namespace Util.Misc
             ' From https://msdn.microsoft.com/en-us/vstudio/hh925568(v=vs.71).aspx
             Dim versions As List(Of Version) = New List(Of Version)
             Try
-                Dim ndp As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP")
-                If ndp IsNot Nothing Then
-                    ' Each version key is checked itself and under Client and Full; the Contains
-                    ' check in GetDotNetVersion lists a version found in several of them once.
-                    For Each vkeyName In ndp.GetSubKeyNames
-                        GetDotNetVersion(ndp.OpenSubKey(vkeyName), vkeyName, versions)
-                        GetDotNetVersion(ndp.OpenSubKey(vkeyName).OpenSubKey("Client"), vkeyName, versions)
-                        GetDotNetVersion(ndp.OpenSubKey(vkeyName).OpenSubKey("Full"), vkeyName, versions)
-                    Next
-                End If
-                ' Sorted as text, not numerically, so 4.10 would come before 4.5. On an exception
-                ' before this line, the versions gathered so far are returned unsorted.
-                versions = versions.OrderBy(Function(v) v.ToString).ToList
+                Using ndp As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP")
+                    If ndp IsNot Nothing Then
+                        ' Each version key is checked itself and under Client and Full; the Contains
+                        ' check in GetDotNetVersion lists a version found in several of them once.
+                        For Each vkeyName In ndp.GetSubKeyNames
+                            Using vkey As Microsoft.Win32.RegistryKey = ndp.OpenSubKey(vkeyName), client As Microsoft.Win32.RegistryKey = vkey.OpenSubKey("Client"), full As Microsoft.Win32.RegistryKey = vkey.OpenSubKey("Full")
+                                GetDotNetVersion(vkey, vkeyName, versions)
+                                GetDotNetVersion(client, vkeyName, versions)
+                                GetDotNetVersion(full, vkeyName, versions)
+                            End Using
+                        Next
+                    End If
+                End Using
+                ' Sorted by version, so 4.5 comes before 4.10. On an exception before this line,
+                ' the versions gathered so far are returned unsorted.
+                versions = versions.OrderBy(Function(v) v).ToList
             Catch ex As Exception
                 ' invalid .NET, nothing is installed
             End Try

@@ -114,7 +114,8 @@ Public Class UtilJObjTests
     Public Sub ACycleBelowAChildIsCountedAndSerialized()
         Dim j = Sample()
         j("b")("loop")("self") = j("b")("loop")
-        Assert.Equal(2, j.Length)
+        ' Bounded, since a count that misses the cycle never ends.
+        Assert.True(Task.Run(Sub() Assert.Equal(2, j.Length)).Wait(5000))
         Assert.Equal(3, j("b").Length)
         Dim k As New JObj()
         Assert.True(k.Deserialize(j.Serialize()))

@@ -218,15 +218,8 @@ Namespace Util.Notifications
                     Return True
                 Else
                     ' The record outlives a listener that returned False, so the live event is
-                    ' asked again.
-                    If events.ContainsKey(eventName) Then
-                        Try
-                            Return CType(events(eventName), NotificationEvent(Of T)).AddListener(callback)
-                        Catch
-                            Return False
-                        End Try
-                    End If
-                    Return False
+                    ' asked again; it refuses a listener it still holds.
+                    Return events.ContainsKey(eventName) AndAlso If(TryCast(events(eventName), NotificationEvent(Of T))?.AddListener(callback), False)
                 End If
             End SyncLock
         End Function

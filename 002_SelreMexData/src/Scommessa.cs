@@ -154,7 +154,7 @@ namespace SelreMex.Data
             }
         }
 
-        #endregion IComparable/IComparable<Scommessa> Membri di
+        #endregion IComparable/IComparable<IScommessa> Membri di
 
         public override string ToString()
         {

@@ -11,14 +11,14 @@ namespace SelreMex.Data
             {
                 // Starts from the FNV offset basis and multiplies by the FNV prime for each key;
                 // unchecked lets the product wrap around.
-                int tempPrime = (int)2166136261;
+                int hash = (int)2166136261;
                 foreach (var el in keys)
                 {
                     // A null key contributes 0, so a null key and a key whose hash is 0 give the
                     // same result.
-                    tempPrime = (tempPrime * 16777619) ^ (el != null ? el.GetHashCode() : 0);
+                    hash = (hash * 16777619) ^ (el != null ? el.GetHashCode() : 0);
                 }
-                return tempPrime;
+                return hash;
             }
         }
     }

@@ -80,7 +80,6 @@ Namespace IO.Hardware
 
         Public Function GetAvailableComPorts() As String()
             Dim availablePorts As New Devices.Ports
-            Dim computer As New Devices.Computer
             Return availablePorts.SerialPortNames.ToArray
         End Function
 
@@ -99,15 +98,15 @@ Namespace IO.Hardware
 
                         Dim item As System.Management.ManagementObject
                         For Each item In found
-                            Dim tmpName As String = CStr(item("Name"))
+                            Dim deviceName As String = CStr(item("Name"))
                             ' Both sides are lowercased, so the match ignores case. The first matching
                             ' device wins.
-                            If tmpName.ToLowerInvariant.Contains(name) Then
+                            If deviceName.ToLowerInvariant.Contains(name) Then
                                 ' InStrRev is 1-based and Substring is 0-based, so the text between the
                                 ' last "(" and the last ")" is taken. For example, "USB Serial Device
                                 ' (COM3)" gives position 19 and length 24 - 20 = 4, which is "COM3".
-                                Dim position As Integer = InStrRev(tmpName, "(")
-                                Return tmpName.Substring(position, InStrRev(tmpName, ")") - (position + 1))
+                                Dim position As Integer = InStrRev(deviceName, "(")
+                                Return deviceName.Substring(position, InStrRev(deviceName, ")") - (position + 1))
                             End If
                         Next
                     End Using
@@ -258,9 +257,9 @@ Namespace IO.Hardware
                         ' SerialWrite is raised on its own thread, so handlers cannot block
                         ' callers or the port lock. A failure to start the thread is only logged,
                         ' and Write still returns True.
-                        Dim thread As New Threading.ParameterizedThreadStart(Sub(v) WriteCallback(CStr(v)))
-                        Dim start As New Threading.Thread(thread)
-                        start.Start(value)
+                        Dim threadStart As New Threading.ParameterizedThreadStart(Sub(v) WriteCallback(CStr(v)))
+                        Dim callbackThread As New Threading.Thread(threadStart)
+                        callbackThread.Start(value)
                     Catch ex As Exception
                         Log(LogLevels.Critical, "SerialCom", "Write - New Thread" & com & " " & baudRate & " - Value: " & value, ex)
                     End Try
@@ -336,9 +335,9 @@ Namespace IO.Hardware
                 Log(LogLevels.Information, "SerialCom", "Read " & com & " " & baudRate & " - Value: " & readValue)
                 portLastRead.ItemSync = readValue
                 Try
-                    Dim thread As New Threading.ParameterizedThreadStart(Sub(v) ReadCallback(CStr(v)))
-                    Dim start As New Threading.Thread(thread)
-                    start.Start(readValue)
+                    Dim threadStart As New Threading.ParameterizedThreadStart(Sub(v) ReadCallback(CStr(v)))
+                    Dim callbackThread As New Threading.Thread(threadStart)
+                    callbackThread.Start(readValue)
                 Catch ex As Exception
                     Log(LogLevels.Critical, "SerialCom", "ReadEvent - New Thread" & com & " " & baudRate & " - Value: " & readValue, ex)
                 End Try

@@ -480,15 +480,15 @@ Public Class Lettore2016
             Case L2016CommandType.PrintCode128
                 Dim i As Integer = InStr(cmd.Data, "|")
                 Dim values As String() = Left(cmd.Data, i - 1).Split(",")
-                Dim mdn As String = Mid(cmd.Data, i + 1)
+                Dim barcodeText As String = Mid(cmd.Data, i + 1)
                 Dim valori As List(Of Byte) = values.Aggregate(New List(Of Byte), Function(list, val) As List(Of Byte)
                                                                                       list.Add(CByte(val))
                                                                                       Return list
                                                                                   End Function)
 
-                Dim scriviCode As Byte() = MakeBarcode(mdn, valori(1), BarcodeLib.TYPE.CODE128, BarcodeLib.AlignmentPositions.CENTER)
+                Dim scriviCode As Byte() = MakeBarcode(barcodeText, valori(1), BarcodeLib.TYPE.CODE128, BarcodeLib.AlignmentPositions.CENTER)
                 If scriviCode Is Nothing Then
-                    SendError(L2016ErrorType.BarcodePrintError, "Impossible to print barcode: " & mdn)
+                    SendError(L2016ErrorType.BarcodePrintError, "Impossible to print barcode: " & barcodeText)
                     Exit Select
                 End If
                 ' Empty text yields an empty array, so nothing is sent and no error is raised.
@@ -511,8 +511,8 @@ Public Class Lettore2016
 
                     ' The second half is sent only if the first got a matching reply. Both halves
                     ' report failures as BarcodePrintError.
-                    If WritePrimitiveHid(prima, 1, True, CType(L2016ErrorType.BarcodePrintError, L2016ErrorType)) IsNot Nothing Then
-                        WritePrimitiveHid(seconda, 2, True, CType(L2016ErrorType.BarcodePrintError, L2016ErrorType))
+                    If WritePrimitiveHid(prima, 1, True, L2016ErrorType.BarcodePrintError) IsNot Nothing Then
+                        WritePrimitiveHid(seconda, 2, True, L2016ErrorType.BarcodePrintError)
                     End If
                 End If
         End Select
@@ -595,10 +595,10 @@ Public Class Lettore2016
 
         ' Polls every 10 ms for up to hid_readTimeout (20000 ms by default). An interrupt ends the
         ' wait early and returns False.
-        Dim tmeout As Date = Now.AddMilliseconds(hid_readTimeout)
+        Dim timeout As Date = Now.AddMilliseconds(hid_readTimeout)
         hid_USB.Read(AddressOf HidReadCallback)
 
-        While Now < tmeout
+        While Now < timeout
             If Interrupted() Then
                 Return False
             End If
@@ -661,22 +661,22 @@ Public Class Lettore2016
                 Throw New Exception("Max length (" & LARGHEZZA_AREA_STAMPA & ") exceeded for encoded barcode values")
             End If
 
-            Dim barWidhtFinal As Byte
+            Dim barWidthFinal As Byte
             If barWidht > 0 Then
-                barWidhtFinal = barWidht
+                barWidthFinal = barWidht
             Else
                 ' Auto width is 640 \ module count, capped at 255: 90 modules give width 7, i.e.
                 ' 630 pixels.
                 If LARGHEZZA_AREA_STAMPA \ encoded.Length < 255 Then
-                    barWidhtFinal = LARGHEZZA_AREA_STAMPA \ encoded.Length
+                    barWidthFinal = LARGHEZZA_AREA_STAMPA \ encoded.Length
                 Else
-                    barWidhtFinal = 255
+                    barWidthFinal = 255
                 End If
             End If
 
             Dim stampa As String = ""
             For Each ch In encoded
-                For i = 1 To barWidhtFinal
+                For i = 1 To barWidthFinal
                     stampa &= ch
                 Next
             Next

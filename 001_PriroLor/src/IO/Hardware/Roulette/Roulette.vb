@@ -623,13 +623,13 @@ Namespace IO.Hardware.Roulette
 
                                 'nessun comando aperto, cerco se ci sono operazioni di polling automatiche da far partire
 
-                                Dim tmp As Nullable(Of Date) = .NextRetry
+                                Dim lastPoll As Nullable(Of Date) = .NextRetry
                                 ' With no command open, NextRetry holds the time the last poll was
                                 ' sent and NumRetry counts unanswered polls. A NextRetry older
                                 ' than LastReadTime means that poll got a reply, so the next one
                                 ' waits PollingMilliseconds from that reply. A negative
                                 ' PollingMilliseconds keeps this branch from ever running.
-                                If tmp Is Nothing OrElse tmp.Value < .LastReadTime Then
+                                If lastPoll Is Nothing OrElse lastPoll.Value < .LastReadTime Then
                                     .NumRetry = 0
                                     ' With 250 ms polling and the last reply at time t, the next
                                     ' GetStati goes out on the first pass after t + 250 ms.
@@ -642,7 +642,7 @@ Namespace IO.Hardware.Roulette
                                     ' The last poll is unanswered: resend it once a second, at
                                     ' most 3 times, then raise SendTimeout for GetStati and reset
                                     ' the count, so resends start again a second later.
-                                    If tmp.Value.AddMilliseconds(1000) < Now Then
+                                    If lastPoll.Value.AddMilliseconds(1000) < Now Then
                                         'polling lento, ho paura di perdere messaggi precedenti lanciati direttamente dalla macchina (premuto tasto o rotazione disco)
                                         If .NumRetry < 3 Then
                                             .NumRetry += 1
@@ -832,7 +832,7 @@ Namespace IO.Hardware.Roulette
                                     If .MotorePiattoAttivo Then .PwmMotorePiatto = CByte(params("Velocita").Value)
                                 Case RouletteCommand.SetPassoPasso
                                     Select Case CByte(params("TipoComando").Value)
-                                        Case 1 'Indietro
+                                        Case RouletteCommandPassoPasso.Indietro
                                             ' Steps apply only from a non-negative position, and
                                             ' after Indietro the position is never below 0. E.g.
                                             ' 100 moved back 150 gives 0.
@@ -840,11 +840,11 @@ Namespace IO.Hardware.Roulette
                                                 .PosizionePassoPasso -= CShort(params("Passi").Value)
                                             End If
                                             If .PosizionePassoPasso < 0 Then .PosizionePassoPasso = 0
-                                        Case 0 : 'Avanti
+                                        Case RouletteCommandPassoPasso.Avanti
                                             If .PosizionePassoPasso >= 0 Then
                                                 .PosizionePassoPasso += CShort(params("Passi").Value)
                                             End If
-                                        Case 2 'Azzera
+                                        Case RouletteCommandPassoPasso.Azzera
                                             .PosizionePassoPasso = 0
                                     End Select
                                 Case RouletteCommand.SetLuci
@@ -1006,8 +1006,8 @@ Namespace IO.Hardware.Roulette
 
         Protected Overridable Sub _CommandReceived(command As RouletteCommand)
             Try
-                Dim cmdSentTh As New Threading.Thread(Sub(x) _CommandReceivedCallback(x))
-                cmdSentTh.Start(command)
+                Dim cmdReceivedTh As New Threading.Thread(Sub(x) _CommandReceivedCallback(x))
+                cmdReceivedTh.Start(command)
             Catch ex As Exception
                 Log(Logger.LogLevels.Critical, "Roulette", "_CommandReceived: " & command.ToString, ex)
             End Try
@@ -1044,8 +1044,8 @@ Namespace IO.Hardware.Roulette
 
         Protected Overridable Sub _CommandError(command As RouletteCommand, err As RouletteCommandError)
             Try
-                Dim cmdSentTh As New Threading.Thread(Sub(x) _CommandErrorCallback(x))
-                cmdSentTh.Start(New Tuple(Of RouletteCommand, RouletteCommandError)(command, err))
+                Dim cmdErrorTh As New Threading.Thread(Sub(x) _CommandErrorCallback(x))
+                cmdErrorTh.Start(New Tuple(Of RouletteCommand, RouletteCommandError)(command, err))
             Catch ex As Exception
                 Log(Logger.LogLevels.Critical, "Roulette", "_CommandError: " & command.ToString & " - " & err.ToString, ex)
             End Try

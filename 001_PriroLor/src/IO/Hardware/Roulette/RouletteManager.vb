@@ -1243,7 +1243,7 @@ TRY_FINE:
 
             Dim tickStart As Date = Now
             Dim tickTimeout As Date = tickStart.AddMilliseconds(milliseconds)
-            Dim n, m As Integer
+            Dim n, diff As Integer
             Dim i As Integer = 0
 
             If stati.PiattoInRotazione Is Nothing OrElse
@@ -1288,7 +1288,7 @@ TRY_FINE:
 
                     If n > 0 Then
 
-                        m = 0
+                        diff = 0
 
                         If stati.PiattoInRotazione.Value AndAlso stati.RotazionePiattoOraria.Value = oraria Then
 
@@ -1296,11 +1296,11 @@ TRY_FINE:
                             '----------------------------------------------
 
                             ' Calcola "diff"
-                            m = (CInt(velocita) - stati.VelocitaRotazionePiatto.Value) \ n
+                            diff = (CInt(velocita) - stati.VelocitaRotazionePiatto.Value) \ n
 
                             ' Condizione per accelerare iterativamente
-                            If m > 0 AndAlso i >= MIN_STEP_PER_VARIARE_VELOCITA \ m AndAlso m < MIN_STEP_PER_VARIARE_VELOCITA Then
-                                m = MIN_STEP_PER_VARIARE_VELOCITA
+                            If diff > 0 AndAlso i >= MIN_STEP_PER_VARIARE_VELOCITA \ diff AndAlso diff < MIN_STEP_PER_VARIARE_VELOCITA Then
+                                diff = MIN_STEP_PER_VARIARE_VELOCITA
                             End If
 
                         ElseIf Not stati.PiattoInRotazione.Value Then
@@ -1319,14 +1319,14 @@ TRY_FINE:
                             '-----------------------------------------
 
                             ' Calcola "diff"
-                            m = (CInt(velocita) + stati.VelocitaRotazionePiatto.Value) \ n
+                            diff = (CInt(velocita) + stati.VelocitaRotazionePiatto.Value) \ n
 
                             ' Condizione per decelerare iterativamente
-                            If m > 0 AndAlso i >= MIN_STEP_PER_VARIARE_VELOCITA \ m AndAlso m < MIN_STEP_PER_VARIARE_VELOCITA Then
-                                m = MIN_STEP_PER_VARIARE_VELOCITA
+                            If diff > 0 AndAlso i >= MIN_STEP_PER_VARIARE_VELOCITA \ diff AndAlso diff < MIN_STEP_PER_VARIARE_VELOCITA Then
+                                diff = MIN_STEP_PER_VARIARE_VELOCITA
                             End If
 
-                            If stati.VelocitaRotazionePiatto.Value - m < DEFAULT_MACRO_VELOCITA_FINE_MIN Then
+                            If stati.VelocitaRotazionePiatto.Value - diff < DEFAULT_MACRO_VELOCITA_FINE_MIN Then
 
                                 If Not Ferma(3, 250, True) Then
                                     macroParams("MacroResult")("Reason").Set("Ferma")
@@ -1334,18 +1334,18 @@ TRY_FINE:
                                 End If
 
                                 i = 0
-                                m = 0
+                                diff = 0
 
                             Else
 
-                                m = -m
+                                diff = -diff
 
                             End If
 
                         End If
 
-                        If Math.Abs(m) >= MIN_STEP_PER_VARIARE_VELOCITA Then
-                            If Not SetMotori(False, False, True, stati.VelocitaRotazionePiatto.Value + m, 3, 250, True) Then
+                        If Math.Abs(diff) >= MIN_STEP_PER_VARIARE_VELOCITA Then
+                            If Not SetMotori(False, False, True, stati.VelocitaRotazionePiatto.Value + diff, 3, 250, True) Then
                                 macroParams("MacroResult")("Reason").Set("SetMotori")
                                 Return False
                             End If
@@ -1401,7 +1401,7 @@ TRY_FINE:
             End If
 
             ' Quindi invio comandi passo passo tante volte per raggiungere la posizione richiesta
-            Dim nStep As Integer = DirectCast(potenza - stati.PosizionePassoPasso, Int16)
+            Dim nStep As Integer = potenza - stati.PosizionePassoPasso
 
             If nStep <> 0 Then
 

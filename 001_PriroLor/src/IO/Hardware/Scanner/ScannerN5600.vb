@@ -67,7 +67,7 @@ Namespace IO.Hardware.Scanner
     ''' </summary>
     Public Overloads Function Open() As Boolean
         Dim comPort As String = FindMyCom()
-        If comPort IsNot Nothing AndAlso CStr(comPort) <> "" AndAlso Open(comPort) Then
+        If comPort IsNot Nothing AndAlso comPort <> "" AndAlso Open(comPort) Then
             Return True
         Else
             Return False

@@ -966,13 +966,11 @@ Protected Const MAX_TENTATIVI_ESPULSIONE As Byte = 3
                 If CheckSensoriCarta(Nothing, True, True) Then
                     'A questo punto non ci possono essere problemi di movimento,
                     'ma non è possibile che ci siano inserimenti
-                    Dim ok As Boolean
                     Dim pos As Integer
                     ' Example: 200 - 500 = -300, so the ticket moves back to the verification
                     ' print point.
                     pos = POSIZIONE_STAMPA_VERIFICA_TESTA - posizioneBiglietto.Value
-                    ok = DoStep(pos)
-                    If ok Then
+                    If DoStep(pos) Then
                         posizioneBiglietto += pos
                         [internal] = InternalStatus.StampaVerificaCarta
                     Else
@@ -1364,7 +1362,7 @@ Protected Const MAX_TENTATIVI_ESPULSIONE As Byte = 3
 
         ' A questo punto si assicura che non esistano biglietti parzialmente entrati nella macchina
         If lastProscanInput.Inserimento OrElse lastProscanInput.Interno Then
-            If Not DoRigetta(20) Then
+            If Not DoRigetta(TIMEOUT_ESPULSIONE) Then
                 Log(Logger.LogLevels.Error, "Proscan - InitProscan", "Errore durante DoRigetta: " & CStr(lastProscanError.Value), Nothing)
                 Return False
             End If

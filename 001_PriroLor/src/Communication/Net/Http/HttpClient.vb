@@ -101,7 +101,7 @@ Namespace Communication.Net.Http
             If settingsSectionType Is Nothing Then Return False
 
             ' The [System.Net.Configuration.SettingsSectionInternal.Section] static property.
-            Dim section = settingsSectionType.InvokeMember("Section", BindingFlags.Static Or BindingFlags.GetProperty Or BindingFlags.NonPublic, Nothing, Nothing, New Object(-1) {})
+            Dim section = settingsSectionType.InvokeMember("Section", BindingFlags.Static Or BindingFlags.GetProperty Or BindingFlags.NonPublic, Nothing, Nothing, New Object() {})
             If section Is Nothing Then Return False
             Dim useUnsafeHeaderParsingField = settingsSectionType.GetField("useUnsafeHeaderParsing", BindingFlags.NonPublic Or BindingFlags.Instance)
             If useUnsafeHeaderParsingField Is Nothing Then Return False

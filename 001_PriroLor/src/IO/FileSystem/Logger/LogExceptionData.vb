@@ -29,7 +29,7 @@ Namespace IO.FileSystem.Logger
 #Region "Members"
 
         Private _source As String
-        Private _mesage As String
+        Private _message As String
         Private _stackTrace As String
         Private _innerEx As LogExceptionData
 
@@ -101,10 +101,10 @@ Namespace IO.FileSystem.Logger
 
         Property [Message] As String Implements _LogExceptionData.Message
             Get
-                Return _mesage
+                Return _message
             End Get
             Set(ByVal Value As String)
-                _mesage = Value
+                _message = Value
             End Set
         End Property
 

@@ -64,7 +64,7 @@ Public Class CassaSelfApi
 
     Public Property ServerAddress As String
         Get
-            If client IsNot Nothing Then Return client.serverUrl
+            If client IsNot Nothing Then Return client.ServerUrl
             Return Nothing
         End Get
         Set(value As String)
@@ -73,12 +73,12 @@ Public Class CassaSelfApi
             If value IsNot Nothing AndAlso UriHelper.IsValidHttpUri(value) Then
                 ' Option Compare Text makes this comparison case-insensitive, so an address that
                 ' differs only in case keeps the existing client.
-                If client Is Nothing OrElse client.serverUrl <> value Then
+                If client Is Nothing OrElse client.ServerUrl <> value Then
                     ' A new client picks up the current test flag, timeout and logger, so these
                     ' properties can be set in any order.
                     client = New CassaSelfApiClient(value)
-                    client.serverTest = ServerTest
-                    client.timeout = Timeout
+                    client.ServerTest = ServerTest
+                    client.Timeout = Timeout
                     client.SetLogger(Logger)
                 End If
             Else : client = Nothing
@@ -92,7 +92,7 @@ Public Class CassaSelfApi
         End Get
         Set(value As Boolean)
             clientTest = value
-            If client IsNot Nothing Then client.serverTest = clientTest
+            If client IsNot Nothing Then client.ServerTest = clientTest
         End Set
     End Property
 
@@ -103,7 +103,7 @@ Public Class CassaSelfApi
         Set(value As Integer)
             ' Any negative value is stored as -1, the default.
             If value < 0 Then clientTimeout = -1 Else : clientTimeout = value
-            If client IsNot Nothing Then client.timeout = clientTimeout
+            If client IsNot Nothing Then client.Timeout = clientTimeout
         End Set
     End Property
 
@@ -250,7 +250,7 @@ Public Class CassaSelfApi
         Return HandleMethod(Function()
                                 Dim resp As New ApiResponse()
                                 If Not CheckClientContext(resp) OrElse Not CheckZona(resp, idZona) Then Return resp
-                                Dim getCasse As New GetElencoCasseZona() With {.CodiceConcessione = context.CodiceConcessione, .CodicePuntoVendita = context.CodicePuntoVendita, .idZona = idZona}
+                                Dim getCasse As New GetElencoCasseZona() With {.CodiceConcessione = context.CodiceConcessione, .CodicePuntoVendita = context.CodicePuntoVendita, .IdZona = idZona}
                                 Dim apiCall As ApiCall(Of ApiBase, ElencoCasseZona) = client.SendRequest(Of ElencoCasseZona)(getCasse)
                                 If apiCall Is Nothing Then resp = New ApiResponse(ApiResponse.ApiStatus.RequestGenericError) : Return resp
                                 resp = apiCall.ApiResponse

@@ -91,7 +91,7 @@ Namespace Communication.Protocol.Zalvonex.MemoBet
                     ' carries no error object, so callers can test it without checking whether it
                     ' exists.
                     jobj("errorCode").Set(memoBet.mbError.mbErrorCode)
-                    jobj("errorDescription").Set(memoBet.mbError.mbErrordescription)
+                    jobj("errorDescription").Set(memoBet.mbError.mbErrorDescription)
                 Else
                     jobj("errorCode").Set(0)
                     jobj("errorDescription").Set("")

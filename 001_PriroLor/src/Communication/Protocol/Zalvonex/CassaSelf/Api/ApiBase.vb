@@ -27,7 +27,7 @@ Namespace Communication.Protocol.Zalvonex.CassaSelf.Api
             Get
                 If OnTest Then
                     ' Test requests use the path "test/cassaself" instead of "cassaself".
-                    Return TEST_PATH & "/cassaself"
+                    Return TEST_PATH & "/" & SERVICE_PATH
                 Else
                     Return SERVICE_PATH
                 End If

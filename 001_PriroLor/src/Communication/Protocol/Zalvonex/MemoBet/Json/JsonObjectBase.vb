@@ -24,7 +24,7 @@ Namespace Communication.Protocol.Zalvonex.MemoBet.Json
         Public Property mbErrorCode As Integer
 
         <JsonProperty("description")>
-        Public Property mbErrordescription As String
+        Public Property mbErrorDescription As String
     End Class
 
 

@@ -958,8 +958,7 @@ Namespace Util.Data
 
             ' ToArray returns a new array, so changing the result does not change bytesList. The
             ' list keeps growing across Set calls until ClearAllBytes is called.
-            Dim aRes() As Byte = Me.bytesList.ToArray()
-            Return aRes
+            Return Me.bytesList.ToArray()
 
         End Function
 
@@ -968,13 +967,13 @@ Namespace Util.Data
         ''' </summary>
         Public Function GetSettedBytesString() As String
 
-            Dim τRes As String = ""
+            Dim aRes As String = ""
 
             For Each b As Byte In Me.GetSettedBytes()
-                τRes &= Chr(b)
+                aRes &= Chr(b)
             Next
 
-            Return τRes
+            Return aRes
 
         End Function
 
@@ -1027,20 +1026,20 @@ Namespace Util.Data
             ' Spaces and dashes are removed, so the output of GetHexFullString, for example
             ' "0A-1B", can be read back unchanged.
             Val = Val.Replace(" ", "").Replace("-", "")
-            Dim τLength As Integer = Val.Length(), τHalfLength As Integer = τLength \ 2
+            Dim length As Integer = Val.Length(), halfLength As Integer = length \ 2
 
             ' The loop bound below is inclusive. For an even length of 4, the half of 2 becomes 1
             ' and the loop runs for 0..1, giving 2 bytes. For an odd length of 3, the half stays 1
             ' and the padded text "0ABC" also gives 2 bytes. An empty string gives -1, so nothing
             ' is added.
-            If τLength Mod 2 = 0 Then
-                τHalfLength -= 1
+            If length Mod 2 = 0 Then
+                halfLength -= 1
             Else
                 ' Odd-length input gets a leading zero, so "ABC" becomes the bytes &H0A and &HBC.
                 Val = "0" & Val
             End If
 
-            For i As Integer = 0 To τHalfLength
+            For i As Integer = 0 To halfLength
                 ' A pair that is not valid hexadecimal makes Convert.ToByte throw. Bytes added
                 ' before that pair stay in bytesList.
                 Me.bytesList.Add(Convert.ToByte(Val.Substring(i * 2, 2), 16))
@@ -1153,7 +1152,7 @@ Namespace Util.Data
             Else
                 ' The Integer arithmetic maps -128..-1 onto 128..255. For example, -1 gives 255
                 ' and -128 gives 128. This is the reverse of _GetSByte.
-                Me._SetByte({CByte(Val + 256 - 1 + 1)})
+                Me._SetByte({CByte(Val + 256)})
             End If
 
             Return Me
@@ -1212,9 +1211,9 @@ Namespace Util.Data
             ' BitConverter returns the bytes in machine order, and _SetByte reverses them when
             ' needed. For example, SetInt16(&H0102) appends 01 02 under BIG and 02 01 under
             ' LITTLE.
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 2 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 2 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1241,9 +1240,9 @@ Namespace Util.Data
         <System.Runtime.InteropServices.ComVisible(False)> _
         Public Function SetUInt16(Val As UInt16) As TypeConverter
 
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 2 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 2 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1297,9 +1296,9 @@ Namespace Util.Data
         ''' </summary>
         Public Function SetInt32(Val As Int32) As TypeConverter
 
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 4 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 4 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1326,9 +1325,9 @@ Namespace Util.Data
         <System.Runtime.InteropServices.ComVisible(False)> _
         Public Function SetUInt32(Val As UInt32) As TypeConverter
 
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 4 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 4 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1384,9 +1383,9 @@ Namespace Util.Data
         <System.Runtime.InteropServices.ComVisible(False)> _
         Public Function SetInt64(Val As Int64) As TypeConverter
 
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 8 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 8 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1443,9 +1442,9 @@ Namespace Util.Data
         <System.Runtime.InteropServices.ComVisible(False)> _
         Public Function SetUInt64(Val As UInt64) As TypeConverter
 
-            Dim τTempConvert As Byte() = BitConverter.GetBytes(Val)
+            Dim tempConvert As Byte() = BitConverter.GetBytes(Val)
 
-            If τTempConvert.Length() = 8 Then Me._SetByte(τTempConvert)
+            If tempConvert.Length() = 8 Then Me._SetByte(tempConvert)
 
             Return Me
 
@@ -1539,14 +1538,14 @@ Namespace Util.Data
             ' The total length is computed first, so the result is allocated once. Every element
             ' must be an array, because a Nothing element makes the Length call fail. For example,
             ' {1,2} and {3} give {1,2,3}.
-            Dim aRes2 As Byte() = New Byte(arrays.Sum(Function(ByVal a As Byte()) a.Length()) - 1) {}, offset As Integer = 0
+            Dim aRes As Byte() = New Byte(arrays.Sum(Function(ByVal a As Byte()) a.Length()) - 1) {}, offset As Integer = 0
             For Each b As Byte() In arrays
                 ' offset is the sum of the lengths already copied, so each array lands directly
                 ' after the previous one.
-                Buffer.BlockCopy(b, 0, aRes2, offset, b.Length())
+                Buffer.BlockCopy(b, 0, aRes, offset, b.Length())
                 offset += b.Length()
             Next
-            Return aRes2
+            Return aRes
 
         End Function
 
@@ -1567,15 +1566,15 @@ Namespace Util.Data
 
             ' A separate BIG converter is used, so the text does not depend on this instance's
             ' Format and this instance's bytesList is left unchanged.
-            Dim τConvertor As New TypeConverter(TypeConverter.ENDIAN.BIG)
-            Dim τRes As String = ""
+            Dim converter As New TypeConverter(TypeConverter.ENDIAN.BIG)
+            Dim aRes As String = ""
 
-            For Each b As Byte In τConvertor.ClearAllBytes().SetInt32(idTermIp).GetSettedBytes()
-                τRes &= b & "."
+            For Each b As Byte In converter.ClearAllBytes().SetInt32(idTermIp).GetSettedBytes()
+                aRes &= b & "."
             Next
 
             ' Removes the trailing dot added after the fourth byte.
-            Return τRes.Substring(0, τRes.Length() - 1)
+            Return aRes.Substring(0, aRes.Length() - 1)
 
         End Function
 

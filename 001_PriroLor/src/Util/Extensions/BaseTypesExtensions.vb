@@ -80,14 +80,14 @@ Public Module BaseTypesExtensions
 	Public Function ReadToBytesArray(ByVal stream As System.IO.Stream) As Byte()
 		' 2^14 Or 1 = 16384 Or 1 = 16385 bytes per read.
 		Const bufferSize As Integer = (2 ^ 14) Or 1
-		Dim r As Byte() = New Byte(bufferSize - 1) {}
+		Dim buffer As Byte() = New Byte(bufferSize - 1) {}
 		Using memStream As New System.IO.MemoryStream()
 			' Reads from the current position until Read returns 0. The stream is left open.
-			Dim x As Integer = stream.Read(r, 0, r.Length)
+			Dim bytesRead As Integer = stream.Read(buffer, 0, buffer.Length)
 
-			While x > 0
-				memStream.Write(r, 0, x)
-				x = stream.Read(r, 0, r.Length)
+			While bytesRead > 0
+				memStream.Write(buffer, 0, bytesRead)
+				bytesRead = stream.Read(buffer, 0, buffer.Length)
 			End While
 			Return memStream.ToArray()
 		End Using

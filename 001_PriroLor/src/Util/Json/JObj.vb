@@ -332,12 +332,12 @@ Public Class JObj
 		If encryptKey IsNot Nothing AndAlso encryptKey <> "" Then aes = New Security.AesShaEncrypter(encryptKey)
 		Try
 			'Serializzazione ottimizzata eliminando sovraccarichi inutili all'output "human-readable" (DEBUG)
-			Dim securedMode As Boolean = If(aes IsNot Nothing, False, humanReadable) '... encrypted dovrà essere false
+			Dim humanMode As Boolean = If(aes IsNot Nothing, False, humanReadable) '... encrypted dovrà essere false
 			Dim settings As New JsonSerializerSettings With {
-				.ReferenceLoopHandling = If(securedMode, ReferenceLoopHandling.Ignore, ReferenceLoopHandling.Serialize),
-				.Formatting = If(securedMode, Formatting.Indented, Formatting.None),
-				.TypeNameHandling = If(securedMode, TypeNameHandling.None, TypeNameHandling.Auto),
-				.ContractResolver = New JObjContractResolver(securedMode)
+				.ReferenceLoopHandling = If(humanMode, ReferenceLoopHandling.Ignore, ReferenceLoopHandling.Serialize),
+				.Formatting = If(humanMode, Formatting.Indented, Formatting.None),
+				.TypeNameHandling = If(humanMode, TypeNameHandling.None, TypeNameHandling.Auto),
+				.ContractResolver = New JObjContractResolver(humanMode)
 			}
 			settings.Converters.Add(New JObjDictionaryConverter())
 			Dim str As String = JsonConvert.SerializeObject(Me, settings)

@@ -92,7 +92,7 @@ Namespace Util.Misc
             If xml Is Nothing Then Return Nothing
             ' Static keeps one table per instance across calls, mapping each character to escape
             ' in XML text to its entity.
-            Static foo As New Dictionary(Of String, String) From {
+            Static xmlEntities As New Dictionary(Of String, String) From {
                {"&", "&amp;"},
                {"<", "&lt;"},
                {">", "&gt;"},
@@ -116,7 +116,7 @@ Namespace Util.Misc
                                                                  ' Each repetition captures one m and one e, so both
                                                                  ' collections have equal counts and pair by index.
                                                                  For i As Integer = 0 To match.Groups("m").Captures.Count - 1
-                                                                     s &= foo(match.Groups("m").Captures(i).Value)
+                                                                     s &= xmlEntities(match.Groups("m").Captures(i).Value)
                                                                      s &= match.Groups("e").Captures(i).Value
                                                                  Next
                                                                  s &= match.Groups("c").Value

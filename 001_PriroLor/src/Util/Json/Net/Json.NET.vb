@@ -90,18 +90,18 @@ Namespace Util.Json.Net
                 ' alone.
                 If val IsNot Nothing AndAlso obj.ContainsKey(propName) Then
 
-                    Dim propVal As JsonPropertyNameByTypeAttribute() = CType(propInfo.GetCustomAttributes(GetType(JsonPropertyNameByTypeAttribute), True), JsonPropertyNameByTypeAttribute())
-                    If propVal IsNot Nothing AndAlso propVal.Any() Then
+                    Dim nameAttributes As JsonPropertyNameByTypeAttribute() = CType(propInfo.GetCustomAttributes(GetType(JsonPropertyNameByTypeAttribute), True), JsonPropertyNameByTypeAttribute())
+                    If nameAttributes IsNot Nothing AndAlso nameAttributes.Any() Then
 
                         ' The runtime type must equal ObjectType exactly; a subclass does not
                         ' match. Among several matching attributes the first one returned wins.
-                        Dim selAttib = propVal.FirstOrDefault(Function(a) val.GetType() Is a.ObjectType)
+                        Dim selAttrib = nameAttributes.FirstOrDefault(Function(a) val.GetType() Is a.ObjectType)
                         ' Option Compare Text makes this comparison case-insensitive, so a target
                         ' name differing only in letter case causes no rename.
-                        If selAttib IsNot Nothing AndAlso selAttib.PropertyName IsNot Nothing AndAlso propName <> selAttib.PropertyName Then
+                        If selAttrib IsNot Nothing AndAlso selAttrib.PropertyName IsNot Nothing AndAlso propName <> selAttrib.PropertyName Then
                             ' replace propname in json 
                             Dim prop As Linq.JProperty = obj.Property(propName)
-                            prop.Replace(New Linq.JProperty(selAttib.PropertyName, prop.Value))
+                            prop.Replace(New Linq.JProperty(selAttrib.PropertyName, prop.Value))
                         End If
                     End If
                 End If
